@@ -1,0 +1,44 @@
+Imports TTDataAccess.FRW.TTDataAccess
+
+''' <summary>
+''' Writes the screens' records from their DataSets for the DAL classes.
+''' </summary>
+Friend Module modDAL
+
+    ''' <summary>
+    ''' Writes one row of strTable from the screen DataSet ds: each column of arrCols takes its value
+    ''' from the first table of ds that holds that column (a column no table holds is left out).
+    ''' With arrKeys, an UPDATE of the row those key columns name; without, an INSERT. Returns the
+    ''' rows written.
+    ''' </summary>
+    Friend Function FnWriteRow(ByVal strUnqID As String, ByVal strTable As String, ByVal ds As DataSet, ByVal arrCols() As String, Optional ByVal arrKeys() As String = Nothing) As Integer
+        Dim ColVal As New Collection
+        Dim lstCols As New List(Of String)
+        For Each strCol As String In arrCols.Concat(If(arrKeys, New String() {}))
+            Dim dt As DataTable = ds.Tables.Cast(Of DataTable)().FirstOrDefault(Function(t) t.Columns.Contains(strCol) AndAlso t.Rows.Count > 0)
+            If dt IsNot Nothing Then
+                lstCols.Add(strCol)
+                ColVal.Add(dt.Rows(0)(strCol))
+            End If
+        Next
+        Dim arrPar() As String = lstCols.Select(Function(c, i) """" & c & """ = @p" & (i + 1)).ToArray()
+        Dim strSql As String
+        If arrKeys Is Nothing Then
+            strSql = "INSERT INTO """ & strTable & """ (""" & String.Join(""", """, lstCols) & """) VALUES (" & String.Join(", ", lstCols.Select(Function(c, i) "@p" & (i + 1))) & ")"
+        Else
+            Dim intSet As Integer = lstCols.Count - arrKeys.Length
+            If Not arrKeys.SequenceEqual(lstCols.Skip(intSet)) Then Throw New ArgumentException("The screen data lacks a key of " & strTable)
+            strSql = "UPDATE """ & strTable & """ SET " & String.Join(", ", arrPar.Take(intSet)) & " WHERE " & String.Join(" AND ", arrPar.Skip(intSet))
+        End If
+        Return New DAComCon().FuncExecute(strUnqID, strSql, ColVal)
+    End Function
+
+    ''' <summary>
+    ''' Sets a field on the first table of ds, adding the column when it is not there.
+    ''' </summary>
+    Friend Sub FnSetField(ByVal ds As DataSet, ByVal strCol As String, ByVal strValue As String)
+        If Not ds.Tables(0).Columns.Contains(strCol) Then ds.Tables(0).Columns.Add(strCol, GetType(String))
+        ds.Tables(0).Rows(0)(strCol) = strValue
+    End Sub
+
+End Module

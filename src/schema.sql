@@ -1,0 +1,83 @@
+-- Tables of the screens (PostgreSQL). Identifiers are quoted in the mixed case the screens use,
+-- so the DataSets that come back carry the screens' names.
+
+-- Masters shared by the screens
+CREATE TABLE "SAM_tBrMst" (
+    "BrID" varchar(10) PRIMARY KEY,
+    "BrName" varchar(100) NOT NULL
+);
+CREATE TABLE "SAM_tProductMst" (
+    "BrID" varchar(10) NOT NULL REFERENCES "SAM_tBrMst",
+    "PrdID" varchar(10) NOT NULL,
+    "PrdName" varchar(100) NOT NULL,
+    PRIMARY KEY ("BrID", "PrdID")
+);
+-- A loan account; "AssetClass" 'N' marks a non-performing asset (NPA).
+CREATE TABLE "LON_tAcctMst" (
+    "BrID" varchar(10) NOT NULL,
+    "PrdID" varchar(10) NOT NULL,
+    "AcctID" varchar(20) NOT NULL,
+    "CusID" varchar(20),
+    "AssetClass" char(1) NOT NULL DEFAULT 'S',
+    PRIMARY KEY ("BrID", "PrdID", "AcctID"),
+    FOREIGN KEY ("BrID", "PrdID") REFERENCES "SAM_tProductMst"
+);
+CREATE TABLE "LON_tAcctBaln" (
+    "BrID" varchar(10) NOT NULL,
+    "PrdID" varchar(10) NOT NULL,
+    "AcctID" varchar(20) NOT NULL,
+    "TotOS" numeric(18, 2) NOT NULL DEFAULT 0,
+    PRIMARY KEY ("BrID", "PrdID", "AcctID"),
+    FOREIGN KEY ("BrID", "PrdID", "AcctID") REFERENCES "LON_tAcctMst"
+);
+CREATE TABLE "SAM_tGLHead" (
+    "GLHeadId" varchar(20) PRIMARY KEY,
+    "GLHeadName" varchar(100) NOT NULL
+);
+-- Drop-down items by purpose; a NULL menu or branch serves every one.
+CREATE TABLE "SAM_tListItem" (
+    "Purpose" varchar(50) NOT NULL,
+    "MnuID" varchar(20),
+    "BrID" varchar(10),
+    "ItemValue" varchar(50) NOT NULL,
+    "ItemText" varchar(200) NOT NULL,
+    "SortOrd" integer NOT NULL DEFAULT 0
+);
+-- Per-screen setting: "KeepHist" 'Y' writes a history row with every approved change.
+CREATE TABLE "SAM_tScrSetting" (
+    "ScrID" varchar(20) PRIMARY KEY,
+    "KeepHist" char(1) NOT NULL DEFAULT 'N'
+);
+
+-- ARC filing of an NPA account (OM_ARCFiling); the screen reads BrID, PrdID and AcctID at
+-- positions 1, 3 and 5.
+CREATE TABLE "ARC_tFileDetl" (
+    "ARCCode" varchar(20),
+    "BrID" varchar(10) NOT NULL,
+    "ARCDt" date,
+    "PrdID" varchar(10) NOT NULL,
+    "ARCAmount" numeric(18, 2),
+    "AcctID" varchar(20) NOT NULL,
+    "GLHeadId" varchar(20),
+    "Remarks" varchar(200),
+    "RecModifiedStatus" char(1) NOT NULL DEFAULT 'N',
+    "CrtdBy" varchar(20),
+    "CrtdDt" varchar(30),
+    "LstModBy" varchar(20),
+    "LstModDt" varchar(30),
+    PRIMARY KEY ("BrID", "PrdID", "AcctID"),
+    FOREIGN KEY ("BrID", "PrdID", "AcctID") REFERENCES "LON_tAcctMst"
+);
+CREATE TABLE "ARC_tFileDetlHist" (
+    "HDU_PK_ID" serial PRIMARY KEY,
+    "ARCCode" varchar(20),
+    "BrID" varchar(10) NOT NULL,
+    "ARCDt" date,
+    "PrdID" varchar(10) NOT NULL,
+    "ARCAmount" numeric(18, 2),
+    "AcctID" varchar(20) NOT NULL,
+    "GLHeadId" varchar(20),
+    "Remarks" varchar(200),
+    "HistBy" varchar(20),
+    "HistDt" varchar(30)
+);

@@ -18,10 +18,17 @@ Namespace DAL_THEMEPROCBS
         End Function
 
         ' The items of the drop-down strPurpose: those of every menu and branch, and those of the
-        ' menu and branch given as p_MnuID and p_BrID.
+        ' menu and branch given as p_MnuID and p_BrID. Runs on a connection of its own when none is
+        ' open for the id.
         Public Function FnRtnListItem(ByVal strUnqID As String, ByVal strPurpose As String, ByVal ColVal As Collection, ByVal ColVar As Collection) As DataSet
             Dim ColParVal As Collection = DAComCon.FnColln(strPurpose, FnParamValue(ColVal, ColVar, "p_MnuID"), FnParamValue(ColVal, ColVar, "p_BrID"))
-            Dim ds As DataSet = objDB.FuncGetDataSet(strUnqID, "SELECT ""ItemValue"", ""ItemText"" FROM ""SAM_tListItem"" WHERE ""Purpose"" = @p_Purpose AND (""MnuID"" IS NULL OR ""MnuID"" = @p_MnuID) AND (""BrID"" IS NULL OR ""BrID"" = @p_BrID) ORDER BY ""SortOrd"", ""ItemValue""", ColParVal, DAComCon.FnColln("p_Purpose", "p_MnuID", "p_BrID"))
+            Dim blnOwn As Boolean = objDB.FuncOpenIfNone(strUnqID)
+            Dim ds As DataSet
+            Try
+                ds = objDB.FuncGetDataSet(strUnqID, "SELECT ""ItemValue"", ""ItemText"" FROM ""SAM_tListItem"" WHERE ""Purpose"" = @p_Purpose AND (""MnuID"" IS NULL OR ""MnuID"" = @p_MnuID) AND (""BrID"" IS NULL OR ""BrID"" = @p_BrID) ORDER BY ""SortOrd"", ""ItemValue""", ColParVal, DAComCon.FnColln("p_Purpose", "p_MnuID", "p_BrID"))
+            Finally
+                If blnOwn Then objDB.FuncCloseConnection(strUnqID)
+            End Try
             ds.DataSetName = "LISTITEM"
             ds.Tables(0).TableName = strPurpose
             Return ds

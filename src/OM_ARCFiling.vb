@@ -172,7 +172,7 @@ Partial Public Class OM_ARCFiling
 
                         Return DDLStr
                     End If
-                    DDLStr = objDAL.FnGetARCAmt(strUnqID, strBrdID, strPrdID, strHdID)
+                    DDLStr = objDAL.FnGetARCAmt(strUniqueId, strBrdID, strPrdID, strHdID)
 
                     If DDLStr(0) = "-1" Then
                         Dim dtTrn As DataSet
@@ -387,6 +387,7 @@ Partial Public Class OM_ARCFiling
 
             Dim strRCReconID As String = strBrdID & "|" & strPrdID & "|" & strHdID
 
+            ConStr = objBConfg.GetCnStr
             ObjDB.FuncCreateConnection(UniqueId, ConStr)
             ObjDB.FuncBeginTransaction(UniqueId)
 

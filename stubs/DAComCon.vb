@@ -42,6 +42,13 @@ Namespace TTDataAccess.FRW.TTDataAccess
             Return True
         End Function
 
+        ' Opens a connection for the id from the configured connection string when none is open;
+        ' True when it did, and the caller then closes it.
+        Public Function FuncOpenIfNone(ByVal strUnqID As String) As Boolean
+            If FnGetCon(strUnqID) IsNot Nothing Then Return False
+            Return FuncCreateConnection(strUnqID, New THEMEPROCBSFRW.FRW.CBS_Config.CBS_Config().GetCnStr())
+        End Function
+
         Public Function FuncBeginTransaction(ByVal strUnqID As String, Optional ByVal Level As IsolationLevel = IsolationLevel.ReadCommitted) As Boolean
             Dim objOpen As OpenCon = FnGetCon(strUnqID)
             If objOpen Is Nothing Then Return False
@@ -92,8 +99,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
 
         ' Runs strSql on the id's connection and transaction and returns every result set as a
         ' table of string columns (NULL as ""). Parameters: ColVal holds the values and ColVar the
-        ' names (@name in strSql), paired by position; without ColVar they are @p1, @p2... With no
-        ' connection open for the id, the command runs on a connection of its own.
+        ' names (@name in strSql), paired by position; without ColVar they are @p1, @p2...
         Public Function FuncGetDataSet(ByVal strUnqID As String, ByVal strSql As String, Optional ByVal ColVal As Collection = Nothing, Optional ByVal ColVar As Collection = Nothing) As DataSet
             Dim dsOut As New DataSet
             FnRun(strUnqID, strSql, ColVal, ColVar,
@@ -126,24 +132,15 @@ Namespace TTDataAccess.FRW.TTDataAccess
 
         Private Sub FnRun(ByVal strUnqID As String, ByVal strSql As String, ByVal ColVal As Collection, ByVal ColVar As Collection, ByVal Work As Action(Of NpgsqlCommand))
             Dim objOpen As OpenCon = FnGetCon(strUnqID)
-            Dim objOwn As NpgsqlConnection = Nothing
-            Try
-                If objOpen Is Nothing Then
-                    objOwn = New NpgsqlConnection(New THEMEPROCBSFRW.FRW.CBS_Config.CBS_Config().GetCnStr())
-                    objOwn.Open()
+            If objOpen Is Nothing Then Throw New InvalidOperationException("No connection is open for the unique id '" & strUnqID & "'.")
+            Using objCmd As New NpgsqlCommand(strSql, objOpen.Con, objOpen.Txn)
+                If ColVal IsNot Nothing Then
+                    For intIdx As Integer = 1 To ColVal.Count
+                        objCmd.Parameters.Add(FnParam(If(ColVar Is Nothing, "p" & intIdx, ColVar(intIdx)), ColVal(intIdx)))
+                    Next
                 End If
-                Using objCmd As New NpgsqlCommand(strSql, If(objOwn, objOpen.Con))
-                    If objOpen IsNot Nothing Then objCmd.Transaction = objOpen.Txn
-                    If ColVal IsNot Nothing Then
-                        For intIdx As Integer = 1 To ColVal.Count
-                            objCmd.Parameters.Add(FnParam(If(ColVar Is Nothing, "p" & intIdx, ColVar(intIdx)), ColVal(intIdx)))
-                        Next
-                    End If
-                    Work(objCmd)
-                End Using
-            Finally
-                If objOwn IsNot Nothing Then objOwn.Dispose()
-            End Try
+                Work(objCmd)
+            End Using
         End Sub
 
         ' Strings go as untyped literals, so the server reads them as the column's type; "" is NULL.

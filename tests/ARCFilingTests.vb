@@ -61,4 +61,152 @@ Public Class ARCFilingTests
         Assert.Equal("second", CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks")))
     End Sub
 
+    Private Shared Function FnRun(ByVal strMethod As String, ByVal strMode As String, ByVal strAcctID As String, Optional ByVal strEv As String = "", Optional ByVal strRemarks As String = "first", Optional ByVal strPKID As String = "") As String()
+        Dim strXml As String = FnReqFor(strMode, strAcctID, strPKID, strEv, FnFile(strAcctID).Replace("first", strRemarks))
+        Return CallByName(New OM_ARCFiling(), strMethod, CallType.Method, strXml, False)
+    End Function
+
+    Private Shared Function FnRecord(ByVal strAcctID As String) As DataRow
+        Return FnSql("SELECT * FROM ""ARC_tFileDetl"" WHERE ""BrID"" = '001' AND ""PrdID"" = 'HL' AND ""AcctID"" = @p1", strAcctID).Rows.Cast(Of DataRow)().FirstOrDefault()
+    End Function
+
+    Private Shared Function FnPending(ByVal strMnuID As String, ByVal strAcctID As String) As DataRow
+        Return FnSql("SELECT * FROM ""TT_tUnAuth"" WHERE ""MnuID"" = @p1 AND ""KeyVal"" = @p2", strMnuID, "001|HL|" & strAcctID).Rows.Cast(Of DataRow)().FirstOrDefault()
+    End Function
+
+    Private Const APPROVAL As String = "evMnuId=ARC02;evScrId=ARC02"
+
+    <Fact>
+    Public Sub FetchNew_fills_the_amount_and_stops_on_a_bad_branch_or_a_filed_account()
+        FnSeedAcct("F100", "N", 76543.21D)
+        Dim StrRet() As String = FnRun("FnFetchFrmDB", "N", "F100")
+        Assert.Equal("-1", StrRet(0))
+        Assert.Equal("76543.21", CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("ARCAmount")))
+        StrRet = New OM_ARCFiling().FnFetchFrmDB(FnReqFor("N", "F100").Replace("<BrID>001</BrID>", "<BrID>999</BrID>"), False)
+        Assert.Equal({"0", "V002"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
+        FnRun("FnSetToDB", "NC", "F100")
+        StrRet = FnRun("FnFetchFrmDB", "N", "F100")
+        Assert.Equal({"0", "V275"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
+    End Sub
+
+    <Fact>
+    Public Sub SaveNew_files_an_NPA_account_and_refuses_another()
+        FnSeedAcct("F110")
+        FnSeedAcct("F111", "S")
+        Dim StrRet() As String = FnRun("FnSetToDB", "NC", "F110")
+        Assert.Equal({"-1", "P006"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
+        Assert.Equal("first", CStr(FnRecord("F110")("Remarks")))
+        StrRet = FnRun("FnFetchFrmDB", "M", "F110")
+        Assert.Equal("first", CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks")))
+        StrRet = FnRun("FnSetToDB", "NC", "F111")
+        Assert.Equal({"P031"}, FnCodes(StrRet(1)))
+        Assert.Null(FnRecord("F111"))
+    End Sub
+
+    <Fact>
+    Public Sub FetchModify_and_View_give_the_live_record_or_the_pending_change()
+        FnSeedAcct("F120")
+        FnSeedAcct("F121")
+        FnSql("INSERT INTO ""ARC_tFileDetl"" (""ARCCode"", ""BrID"", ""PrdID"", ""AcctID"", ""Remarks"") VALUES ('ARCIL', '001', 'HL', 'F120', 'live')")
+        Dim StrRet() As String = FnRun("FnFetchFrmDB", "M", "F120", APPROVAL)
+        Assert.Equal("live", CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks")))
+        StrRet = FnRun("FnFetchFrmDB", "V", "F120", APPROVAL)
+        Assert.Equal({"-1", "live"}, {StrRet(0), CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks"))})
+        FnNeedApproval("ARC02")
+        FnRun("FnSetToDB", "MC", "F120", APPROVAL, "changed")
+        StrRet = FnRun("FnFetchFrmDB", "M", "F120", APPROVAL)
+        Assert.Equal("changed", CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks")))
+        Assert.Equal("U", FnEv(StrRet(1), "evRecStatus"))
+        StrRet = FnRun("FnFetchFrmDB", "M", "F121", APPROVAL)
+        Assert.Equal({"0", "V274"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
+    End Sub
+
+    <Fact>
+    Public Sub FetchPending_and_History_by_their_HDU_PK_ID()
+        FnSeedAcct("F130")
+        FnSql("INSERT INTO ""SAM_tScrSetting"" VALUES ('ARC01', 'Y') ON CONFLICT DO NOTHING")
+        FnRun("FnSetToDB", "NC", "F130")
+        Dim strHist As String = FnSql("SELECT ""HDU_PK_ID"" FROM ""ARC_tFileDetlHist"" WHERE ""AcctID"" = 'F130'").Rows(0)(0)
+        Dim StrRet() As String = FnRun("FnFetchFrmDB", "H", "F130", , , strHist)
+        Assert.Equal({"-1", "first"}, {StrRet(0), CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks"))})
+        StrRet = FnRun("FnFetchFrmDB", "U", "F130", , , FnPending("ARC01", "F130")("HDU_PK_ID"))
+        Assert.Equal("first", CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks")))
+    End Sub
+
+    <Fact>
+    Public Sub SaveModify_changes_the_record_or_waits_for_approval()
+        FnSeedAcct("F140")
+        FnSeedAcct("F141")
+        FnRun("FnSetToDB", "NC", "F140")
+        Dim StrRet() As String = FnRun("FnSetToDB", "MC", "F140", , "second")
+        Assert.Equal({"-1", "P001"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
+        Assert.Equal("second", CStr(FnRecord("F140")("Remarks")))
+        FnNeedApproval("ARC02")
+        FnRun("FnSetToDB", "NC", "F141", APPROVAL)
+        FnRun("FnSetToDB", "MC", "F141", APPROVAL, "second")
+        Assert.Equal(New Object() {"first", "Y"}, {FnRecord("F141")("Remarks"), FnRecord("F141")("RecModifiedStatus")})
+        Assert.Contains("second", CStr(FnPending("ARC02", "F141")("XmlStr")))
+    End Sub
+
+    <Fact>
+    Public Sub SaveDraft_confirms_the_draft_and_removes_it()
+        FnSeedAcct("F150")
+        FnRun("FnSetToDB", "NF", "F150")
+        Dim strPKID As String = FnDraftID("ARC01", "001|HL|F150")
+        Dim StrRet() As String = FnRun("FnSetToDB", "GC", "F150", , , strPKID)
+        Assert.Equal({"P006"}, FnCodes(StrRet(1)))
+        Assert.NotNull(FnRecord("F150"))
+        Assert.Empty(FnSql("SELECT 1 FROM ""TT_tDraft"" WHERE ""HDU_PK_ID"" = @p1", strPKID).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub Approve_applies_the_pending_change_when_another_user_approves()
+        FnSeedAcct("F160")
+        FnNeedApproval("ARC02")
+        FnRun("FnSetToDB", "NC", "F160", APPROVAL)
+        FnRun("FnSetToDB", "MC", "F160", APPROVAL, "second")
+        Dim StrRet() As String = FnRun("FnSetToDB", "A", "F160", APPROVAL)
+        Assert.Equal({"P008"}, FnCodes(StrRet(1)))
+        StrRet = FnRun("FnSetToDB", "A", "F160", APPROVAL & ";evUsrId=CHECKER")
+        Assert.Equal({"-1", "P003"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
+        Assert.Equal(New Object() {"second", "N"}, {FnRecord("F160")("Remarks"), FnRecord("F160")("RecModifiedStatus")})
+        Assert.Null(FnPending("ARC02", "F160"))
+        StrRet = FnRun("FnSetToDB", "A", "F160", APPROVAL & ";evUsrId=CHECKER")
+        Assert.Equal({"P007"}, FnCodes(StrRet(1)))
+    End Sub
+
+    <Fact>
+    Public Sub Reject_drops_the_pending_change()
+        FnSeedAcct("F170")
+        FnNeedApproval("ARC02")
+        FnRun("FnSetToDB", "NC", "F170", APPROVAL)
+        FnRun("FnSetToDB", "MC", "F170", APPROVAL, "second")
+        Dim StrRet() As String = FnRun("FnSetToDB", "R", "F170", APPROVAL & ";evUsrId=CHECKER", "second")
+        Assert.Equal({"-1", "P004"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
+        Assert.Equal(New Object() {"first", "R"}, {FnRecord("F170")("Remarks"), FnRecord("F170")("RecModifiedStatus")})
+        Assert.Null(FnPending("ARC02", "F170"))
+    End Sub
+
+    <Fact>
+    Public Sub Delete_removes_the_record_and_its_pending_entries()
+        FnSeedAcct("F180")
+        FnRun("FnSetToDB", "NC", "F180")
+        Assert.NotNull(FnPending("ARC01", "F180"))
+        Dim StrRet() As String = FnRun("FnDeleteFrmDB", "D", "F180")
+        Assert.Equal({"-1", "P002"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
+        Assert.Null(FnRecord("F180"))
+        Assert.Null(FnPending("ARC01", "F180"))
+    End Sub
+
+    <Fact>
+    Public Sub UIEvent_reads_the_GL_heads_and_returns_other_controls_as_they_came()
+        FnSql("INSERT INTO ""SAM_tGLHead"" VALUES ('GL01', 'ARC receivable') ON CONFLICT DO NOTHING")
+        Dim strXml As String = FnReqFor("N", "F190")
+        Dim StrRet() As String = New OM_ARCFiling().FnCallFrmUIEvent(strXml, "TXTGLHeadId", "TextChanged")
+        Assert.Equal("-1", StrRet(0))
+        Assert.Equal("GL01", CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("GLHeadId")))
+        StrRet = New OM_ARCFiling().FnCallFrmUIEvent(strXml, "TXTRemarks", "TextChanged")
+        Assert.Equal({"-1", strXml}, StrRet.Take(2).ToArray())
+    End Sub
+
 End Class

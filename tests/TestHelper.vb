@@ -71,14 +71,20 @@ Friend Module TestHelper
 
     ''' <summary>Runs SQL on a connection of its own; @p1, @p2... take arrValues.</summary>
     Friend Function FnSql(ByVal strSql As String, ByVal ParamArray arrValues() As Object) As DataTable
-        Return New DAComCon().FuncGetDataSet(Nothing, strSql, DAComCon.FnColln(arrValues)).Tables(0)
+        Dim objDB As New DAComCon
+        objDB.FuncOpenIfNone("TESTSQL")
+        Try
+            Return objDB.FuncGetDataSet("TESTSQL", strSql, DAComCon.FnColln(arrValues)).Tables(0)
+        Finally
+            objDB.FuncCloseConnection("TESTSQL")
+        End Try
     End Function
 
     ''' <summary>A loan account of branch 001, product HL (both made when missing).</summary>
     Friend Sub FnSeedAcct(ByVal strAcctID As String, Optional ByVal strAssetClass As String = "N", Optional ByVal decTotOS As Decimal = 50000D)
         FnSql("INSERT INTO ""SAM_tBrMst"" VALUES ('001', 'Main branch') ON CONFLICT DO NOTHING")
         FnSql("INSERT INTO ""SAM_tProductMst"" VALUES ('001', 'HL', 'Housing loan') ON CONFLICT DO NOTHING")
-        FnSql("INSERT INTO ""LON_tAcctMst"" (""BrID"", ""PrdID"", ""AcctID"", ""CusID"", ""AssetClass"") VALUES ('001', 'HL', @p1, 'C' || @p1, @p2)", strAcctID, strAssetClass)
+        FnSql("INSERT INTO ""LON_tAcctMst"" (""BrID"", ""PrdID"", ""AcctID"", ""CusID"", ""AssetClass"") VALUES ('001', 'HL', @p1::varchar, 'C' || @p1::varchar, @p2)", strAcctID, strAssetClass)
         FnSql("INSERT INTO ""LON_tAcctBaln"" (""BrID"", ""PrdID"", ""AcctID"", ""TotOS"") VALUES ('001', 'HL', @p1, @p2)", strAcctID, decTotOS)
     End Sub
 

@@ -14,7 +14,6 @@ Namespace DAL_ARC
 
         Private Shared ReadOnly ARCCOLS() As String = {"ARCCode", "BrID", "ARCDt", "PrdID", "ARCAmount", "AcctID", "GLHeadId", "Remarks"}
         Private Shared ReadOnly ARCKEYS() As String = {"BrID", "PrdID", "AcctID"}
-        Private Const KEYWHERE As String = " WHERE ""BrID"" = @p1 AND ""PrdID"" = @p2 AND ""AcctID"" = @p3"
 
         Private objDB As New DAComCon
         Private objXMLMsg As New clsXMLMessage

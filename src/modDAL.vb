@@ -5,6 +5,9 @@ Imports TTDataAccess.FRW.TTDataAccess
 ''' </summary>
 Friend Module modDAL
 
+    ''' <summary>The condition on a record's key: branch @p1, product @p2, account @p3.</summary>
+    Friend Const KEYWHERE As String = " WHERE ""BrID"" = @p1 AND ""PrdID"" = @p2 AND ""AcctID"" = @p3"
+
     ''' <summary>
     ''' Writes one row of strTable from the screen DataSet ds: each column of arrCols takes its value
     ''' from the first table of ds that holds that column (a column no table holds is left out).
@@ -40,5 +43,18 @@ Friend Module modDAL
         If Not ds.Tables(0).Columns.Contains(strCol) Then ds.Tables(0).Columns.Add(strCol, GetType(String))
         ds.Tables(0).Rows(0)(strCol) = strValue
     End Sub
+
+    ''' <summary>
+    ''' Runs strSql (one statement a table) and names the tables of the result in order, as the
+    ''' screen DataSet "DETAIL".
+    ''' </summary>
+    Friend Function FnTables(ByVal strUnqID As String, ByVal strSql As String, ByVal ColVal As Collection, ByVal ParamArray arrNames() As String) As DataSet
+        Dim ds As DataSet = New DAComCon().FuncGetDataSet(strUnqID, strSql, ColVal)
+        ds.DataSetName = "DETAIL"
+        For intIdx As Integer = 0 To arrNames.Length - 1
+            ds.Tables(intIdx).TableName = arrNames(intIdx)
+        Next
+        Return ds
+    End Function
 
 End Module

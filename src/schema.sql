@@ -19,6 +19,8 @@ CREATE TABLE "LON_tAcctMst" (
     "AcctID" varchar(20) NOT NULL,
     "CusID" varchar(20),
     "AssetClass" char(1) NOT NULL DEFAULT 'S',
+    "NPADate" date,
+    "NPAClass" varchar(10),
     PRIMARY KEY ("BrID", "PrdID", "AcctID"),
     FOREIGN KEY ("BrID", "PrdID") REFERENCES "SAM_tProductMst"
 );
@@ -27,7 +29,22 @@ CREATE TABLE "LON_tAcctBaln" (
     "PrdID" varchar(10) NOT NULL,
     "AcctID" varchar(20) NOT NULL,
     "TotOS" numeric(18, 2) NOT NULL DEFAULT 0,
+    "PrincipalDue" numeric(18, 2) NOT NULL DEFAULT 0,
+    "InterestDue" numeric(18, 2) NOT NULL DEFAULT 0,
+    "OtherDues" numeric(18, 2) NOT NULL DEFAULT 0,
+    "Collection" numeric(18, 2) NOT NULL DEFAULT 0,
     PRIMARY KEY ("BrID", "PrdID", "AcctID"),
+    FOREIGN KEY ("BrID", "PrdID", "AcctID") REFERENCES "LON_tAcctMst"
+);
+-- Rate history of an account: the rate from "EffDt" on.
+CREATE TABLE "LON_tAcctIRDetl" (
+    "BrID" varchar(10) NOT NULL,
+    "PrdID" varchar(10) NOT NULL,
+    "AcctID" varchar(20) NOT NULL,
+    "EffDt" date NOT NULL,
+    "ROI" numeric(6, 2) NOT NULL,
+    "NETROI" numeric(6, 2) NOT NULL,
+    PRIMARY KEY ("BrID", "PrdID", "AcctID", "EffDt"),
     FOREIGN KEY ("BrID", "PrdID", "AcctID") REFERENCES "LON_tAcctMst"
 );
 CREATE TABLE "SAM_tGLHead" (
@@ -78,6 +95,46 @@ CREATE TABLE "ARC_tFileDetlHist" (
     "AcctID" varchar(20) NOT NULL,
     "GLHeadId" varchar(20),
     "Remarks" varchar(200),
+    "HistBy" varchar(20),
+    "HistDt" varchar(30)
+);
+
+-- One-time settlement of a loan account (OM_OTSDetail).
+CREATE TABLE "OTS_tAcctDetl" (
+    "BrID" varchar(10) NOT NULL,
+    "PrdID" varchar(10) NOT NULL,
+    "AcctID" varchar(20) NOT NULL,
+    "DateCutoff" date,
+    "NPADt" date,
+    "ROII" numeric(6, 2),
+    "NPAC" varchar(10),
+    "OTint" numeric(18, 2),
+    "OTAmRec" numeric(18, 2),
+    "coll" numeric(18, 2),
+    "RecStatus" char(1) NOT NULL DEFAULT 'N',
+    "RecModifiedStatus" char(1) NOT NULL DEFAULT 'N',
+    "SendToEdit" char(1) NOT NULL DEFAULT 'N',
+    "CrtdBy" varchar(20),
+    "CrtdDt" varchar(30),
+    "LstModBy" varchar(20),
+    "LstModDt" varchar(30),
+    "LstApprvdBy" varchar(20),
+    "LstApprvdDt" varchar(30),
+    PRIMARY KEY ("BrID", "PrdID", "AcctID"),
+    FOREIGN KEY ("BrID", "PrdID", "AcctID") REFERENCES "LON_tAcctMst"
+);
+CREATE TABLE "OTS_tAcctDetlHist" (
+    "HDU_PK_ID" serial PRIMARY KEY,
+    "BrID" varchar(10) NOT NULL,
+    "PrdID" varchar(10) NOT NULL,
+    "AcctID" varchar(20) NOT NULL,
+    "DateCutoff" date,
+    "NPADt" date,
+    "ROII" numeric(6, 2),
+    "NPAC" varchar(10),
+    "OTint" numeric(18, 2),
+    "OTAmRec" numeric(18, 2),
+    "coll" numeric(18, 2),
     "HistBy" varchar(20),
     "HistDt" varchar(30)
 );

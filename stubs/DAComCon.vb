@@ -155,6 +155,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
 
         Private Shared Function FnToStr(ByVal objVal As Object) As String
             If IsDBNull(objVal) Then Return ""
+            If TypeOf objVal Is DateOnly Then Return CType(objVal, DateOnly).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
             If TypeOf objVal Is DateTime Then
                 Dim dtVal As DateTime = objVal
                 Return dtVal.ToString(If(dtVal.TimeOfDay = TimeSpan.Zero, "yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss"), CultureInfo.InvariantCulture)

@@ -56,8 +56,11 @@ Namespace DAL_THEMEPROCBS
             End If
         End Function
 
+        ' The charges of the settlement type for the product in force on the business date
+        ' (OptnTypeID, GLHeadName, ChrgAmt), as XML; "" when none apply.
         Public Function Fn_SAM_sGetChrgs(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strOprID As String, ByVal strSetlmnt As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strBusnDt As String) As String
-            Throw New NotImplementedException()
+            Dim ds As DataSet = objDB.FuncGetDataSet(strUnqID, "SELECT ""OptnTypeID"", ""GLHeadName"", ""ChrgAmt"" FROM ""SAM_tChrgMst"" WHERE ""SetlmntType"" = @p1 AND ""PrdID"" = @p2 AND ""EffFrom"" <= @p3::date ORDER BY ""ChrgID""", DAComCon.FnColln(strSetlmnt, strPrdID, strBusnDt))
+            Return If(ds.Tables(0).Rows.Count = 0, "", ds.GetXml())
         End Function
 
     End Class

@@ -1519,6 +1519,7 @@ Public Class OM_ARCDecreeDetails
             DSUsrId = New DataSet
 
             objxmlmsg.FuncGetXMLString(strXML, Coln, DS, StrErrMsg, XMLSchema)
+            dsLon = DS
             ' TxnSrc is set to "M" and strXML, passed ByRef, is rewritten so the caller's XML
             ' carries the change.
             DS.Tables("TBLCONTROL").Rows(0)("TxnSrc") = "M"
@@ -1567,8 +1568,8 @@ Public Class OM_ARCDecreeDetails
     ''' <summary>
     ''' Builds the apportionment (ActualApp) for the account held in dsLon and prunes the
     ''' business-operation XML (BOXML). It returns "-1" when the screen may go on, or a message code
-    ''' taken from the amount fetch. It reads and writes the class field dsLon, not the dataset
-    ''' passed with the screen event.
+    ''' taken from the amount fetch. It reads and writes the class field dsLon, the screen event's
+    ''' dataset that FnAsgnXMLToStrVar sets.
     ''' </summary>
     Private Function FnFetchAppropDet() As String
         Try
@@ -2065,9 +2066,25 @@ Public Class OM_ARCDecreeDetails
         End Try
     End Function
 
+    ''' <summary>
+    ''' Adds charge row intChrg of DsChrg to the apportionment DsAppr as an ApprRec of the account:
+    ''' the charge amount is due now and nothing of it is apportioned yet.
+    ''' </summary>
     Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByVal DsAppr As DataSet) As DataSet
-
-
+        Dim drChrg As DataRow = DsChrg.Tables(0).Rows(intChrg)
+        Dim drAppr As DataRow = DsAppr.Tables("ApprRec").NewRow()
+        drAppr("BrID") = DsAppr.Tables("ApprRec").Rows(0)("BrID")
+        drAppr("PrdID") = StrPrdID
+        drAppr("AcctID") = DsAppr.Tables("ApprRec").Rows(0)("AcctID")
+        drAppr("OptnTypeID") = drChrg("OptnTypeID")
+        drAppr("GLHeadName") = drChrg("GLHeadName")
+        drAppr("OverDueAmt") = drChrg("ChrgAmt")
+        drAppr("PrevPendingAmt") = "0"
+        drAppr("CurrPendingAmt") = drChrg("ChrgAmt")
+        drAppr("PendAmt") = drChrg("ChrgAmt")
+        drAppr("OptnAmt") = "0"
+        DsAppr.Tables("ApprRec").Rows.Add(drAppr)
+        Return DsAppr
     End Function
 
 #End Region

@@ -19,6 +19,7 @@ CREATE TABLE "LON_tAcctMst" (
     "AcctID" varchar(20) NOT NULL,
     "CusID" varchar(20),
     "AssetClass" char(1) NOT NULL DEFAULT 'S',
+    "AcctStatus" char(1) NOT NULL DEFAULT 'A', -- 'A' active, 'C' closed, 'F' frozen
     "NPADate" date,
     "NPAClass" varchar(10),
     PRIMARY KEY ("BrID", "PrdID", "AcctID"),
@@ -82,6 +83,12 @@ CREATE TABLE "ARC_tFileDetl" (
     "CrtdDt" varchar(30),
     "LstModBy" varchar(20),
     "LstModDt" varchar(30),
+    "DecreeDt" date,
+    "EPNo" varchar(30),
+    "EPDt" date,
+    "ARCStatus" varchar(20),
+    "LstApprvdBy" varchar(20),
+    "LstApprvdDt" varchar(30),
     PRIMARY KEY ("BrID", "PrdID", "AcctID"),
     FOREIGN KEY ("BrID", "PrdID", "AcctID") REFERENCES "LON_tAcctMst"
 );
@@ -137,4 +144,64 @@ CREATE TABLE "OTS_tAcctDetlHist" (
     "coll" numeric(18, 2),
     "HistBy" varchar(20),
     "HistDt" varchar(30)
+);
+
+-- Decree details of a filed account (OM_ARCDecreeDetails): one marking row a save, approval,
+-- rejection or deletion, with its status flags; the decree fields of an effective entry
+-- ("EntryStatus" 'Y') are written into ARC_tFileDetl too.
+CREATE TABLE "ARC_tDecreeMark" (
+    "HDU_PK_ID" serial PRIMARY KEY,
+    "BrID" varchar(10) NOT NULL,
+    "PrdID" varchar(10) NOT NULL,
+    "AcctID" varchar(20) NOT NULL,
+    "DecreeDt" date,
+    "EPNo" varchar(30),
+    "EPDt" date,
+    "ARCStatus" varchar(20),
+    "EntryStatus" char(1) NOT NULL,
+    "ApprStatus" char(1) NOT NULL,
+    "ApprNum" integer NOT NULL,
+    "MrkMode" varchar(5),
+    "MrkBy" varchar(20),
+    "MrkDt" varchar(30)
+);
+-- Instalment terms of a loan account.
+CREATE TABLE "LON_tInstEnt" (
+    "BrID" varchar(10) NOT NULL,
+    "PrdID" varchar(10) NOT NULL,
+    "AcctID" varchar(20) NOT NULL,
+    "LnAmt" numeric(18, 2) NOT NULL,
+    "ExpiryDt" date,
+    "DmdFrq" char(1) NOT NULL DEFAULT 'M', -- 'N' no demand schedule
+    "DmdStarted" char(1) NOT NULL DEFAULT 'N',
+    PRIMARY KEY ("BrID", "PrdID", "AcctID"),
+    FOREIGN KEY ("BrID", "PrdID", "AcctID") REFERENCES "LON_tAcctMst"
+);
+-- Business operations, their type (DISBURSEMENT, COLLECTION, CLOSURE, ...) and product.
+CREATE TABLE "SAM_tOprtnMst" (
+    "OprID" varchar(20) PRIMARY KEY,
+    "OprtnType" varchar(20) NOT NULL,
+    "PrdID" varchar(10) NOT NULL
+);
+-- Dues of an account by head, in the order a repayment is apportioned to them ("ApprOrd").
+CREATE TABLE "LON_tAcctDues" (
+    "BrID" varchar(10) NOT NULL,
+    "PrdID" varchar(10) NOT NULL,
+    "AcctID" varchar(20) NOT NULL,
+    "OptnTypeID" varchar(20) NOT NULL,
+    "GLHeadName" varchar(100) NOT NULL,
+    "ApprOrd" integer NOT NULL,
+    "DueDt" date NOT NULL,
+    "DueAmt" numeric(18, 2) NOT NULL,
+    FOREIGN KEY ("BrID", "PrdID", "AcctID") REFERENCES "LON_tAcctMst"
+);
+-- Charges by settlement type and product, from "EffFrom" on.
+CREATE TABLE "SAM_tChrgMst" (
+    "ChrgID" serial PRIMARY KEY,
+    "SetlmntType" varchar(10) NOT NULL,
+    "PrdID" varchar(10) NOT NULL,
+    "OptnTypeID" varchar(20) NOT NULL,
+    "GLHeadName" varchar(100) NOT NULL,
+    "ChrgAmt" numeric(18, 2) NOT NULL,
+    "EffFrom" date NOT NULL
 );

@@ -14,7 +14,7 @@ Friend Module TestHelper
 
     ''' <summary>
     ''' A request: the usual ev values with those of strEv ("name=value;...") over them, and one
-    ''' table a spec "Table:Col=value;Col=value" (a table spec may repeat for more rows).
+    ''' table a spec "Table:Col=value;Col=value" (a later value of a column takes its place).
     ''' </summary>
     Friend Function FnReq(ByVal strEv As String, ByVal ParamArray arrTables() As String) As String
         Dim dicEv As New Dictionary(Of String, String) From {
@@ -32,8 +32,12 @@ Friend Module TestHelper
         For Each strTable As String In arrTables
             Dim strName As String = strTable.Split(":"c)(0)
             sbXml.Append("<" & strName & ">")
+            Dim dicCols As New Specialized.OrderedDictionary
             For Each kv In FnPairs(strTable.Substring(strName.Length + 1))
-                sbXml.Append("<" & kv.Key & ">" & Security.SecurityElement.Escape(kv.Value) & "</" & kv.Key & ">")
+                dicCols(kv.Key) = kv.Value
+            Next
+            For Each strCol As String In dicCols.Keys
+                sbXml.Append("<" & strCol & ">" & Security.SecurityElement.Escape(dicCols(strCol)) & "</" & strCol & ">")
             Next
             sbXml.Append("</" & strName & ">")
         Next

@@ -1,8 +1,8 @@
 #!/usr/bin/env bash
 # Starts a private PostgreSQL cluster on 127.0.0.1:55432 as the postgres user (the server refuses
 # root), reusing one already running there; then makes the database themeprocbs afresh from
-# stubs/framework.sql and src/schema.sql. The connection setting (src/THEMEPROCBS.settings) points
-# at it.
+# stubs/framework.sql and src/schema.sql, and loads the SQL files given as arguments (for example
+# example/seed.sql). The connection setting (src/THEMEPROCBS.settings) points at it.
 set -euo pipefail
 top=$(cd "$(dirname "$0")/.." && pwd)
 port=55432
@@ -23,4 +23,5 @@ fi
 psql() { PGOPTIONS='-c client_min_messages=warning' command psql -q -X -v ON_ERROR_STOP=1 -h 127.0.0.1 -p $port -U postgres "$@"; }
 psql -d postgres -c 'DROP DATABASE IF EXISTS themeprocbs WITH (FORCE)' -c 'CREATE DATABASE themeprocbs'
 psql -d themeprocbs -f "$top/stubs/framework.sql" -f "$top/src/schema.sql"
+for extra in "$@"; do psql -d themeprocbs -f "$extra"; done
 echo "database themeprocbs ready on 127.0.0.1:$port"

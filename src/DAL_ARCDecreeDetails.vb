@@ -109,10 +109,6 @@ Namespace DAL_ARC
             Return FnRowResult(objDB.FuncGetDataSet(strUnqID, "SELECT ""ExpiryDt"" FROM ""LON_tInstEnt""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID)))
         End Function
 
-        Private Shared Function FnRowResult(ByVal ds As DataSet) As String()
-            Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), ds.GetXml()}
-        End Function
-
     End Class
 
 End Namespace

@@ -21,7 +21,7 @@ Namespace DAL_ARC
 
         ' "-1" and a row with ARCAmt, the account's outstanding balance.
         Public Function FnGetARCAmt(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnResult(objDB.FuncGetDataSet(strUnqID, "SELECT ""TotOS"" AS ""ARCAmt"" FROM ""LON_tAcctBaln""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID)))
+            Return FnRowResult(objDB.FuncGetDataSet(strUnqID, "SELECT ""TotOS"" AS ""ARCAmt"" FROM ""LON_tAcctBaln""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID)))
         End Function
 
         ' The account's asset class ("N" for an NPA); "" for no account.
@@ -32,7 +32,7 @@ Namespace DAL_ARC
 
         ' "-1" and the ARC_tFileDetl record, the same for modify and view (blnView).
         Public Function FuncGetHeadStatus(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal blnView As Boolean) As String()
-            Return FnResult(objDB.FuncGetDataSet(strUnqID, "SELECT * FROM ""ARC_tFileDetl""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID)))
+            Return FnRowResult(objDB.FuncGetDataSet(strUnqID, "SELECT * FROM ""ARC_tFileDetl""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID)))
         End Function
 
         ' Inserts the record from the screen DataSet XML; strIsHistory "Y" also writes a history row.
@@ -70,7 +70,7 @@ Namespace DAL_ARC
             Dim ds As DataSet = objDB.FuncGetDataSet(strUnqID, "SELECT """ & String.Join(""", """, ARCCOLS) & """ FROM ""ARC_tFileDetlHist"" WHERE ""HDU_PK_ID"" = @p1", DAComCon.FnColln(strPKID))
             ds.DataSetName = "DETAIL"
             ds.Tables(0).TableName = "ARC_tFileDetl"
-            Return FnResult(ds)
+            Return FnRowResult(ds)
         End Function
 
         Public Function FnDelete(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
@@ -92,11 +92,6 @@ Namespace DAL_ARC
             FnSetField(dsHist, "HistDt", strDt)
             FnWriteRow(strUnqID, "ARC_tFileDetlHist", dsHist, ARCCOLS.Concat({"HistBy", "HistDt"}).ToArray())
         End Sub
-
-        Private Shared Function FnResult(ByVal ds As DataSet) As String()
-            If ds.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
-            Return New String() {"-1", ds.GetXml()}
-        End Function
 
     End Class
 

@@ -79,7 +79,7 @@ Public Class DAL_OTSDetail
             "SELECT ""TotOS"" FROM ""LON_tAcctBaln""" & KEYWHERE & ";" &
             "SELECT ""PrincipalDue"", ""InterestDue"", ""OtherDues"" FROM ""LON_tAcctBaln""" & KEYWHERE,
             DAComCon.FnColln(strBrID, strPrdID, strAcctID), "OTS_tAcctDetl", "LON_tAcctIRDetl", "LON_tAcctBaln", "TBLCONTROL")
-        Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), ds.GetXml()}
+        Return FnRowResult(ds)
     End Function
 
     ' "0" and V002 for an account that does not exist, "-1" when it has no settlement, else "1"
@@ -108,8 +108,7 @@ Public Class DAL_OTSDetail
 
     ' "-1" and SendToEdit of the settlement; "0" when there is none.
     Public Function FnFetchUnRecStat(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-        Dim ds As DataSet = objDB.FuncGetDataSet(strUnqID, "SELECT ""SendToEdit"" FROM ""OTS_tAcctDetl""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID))
-        Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "-1"), ds.GetXml()}
+        Return FnRowResult(objDB.FuncGetDataSet(strUnqID, "SELECT ""SendToEdit"" FROM ""OTS_tAcctDetl""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID)))
     End Function
 
     ' Deletes the settlement and the pending entries of the screen for the key: "-1" when the

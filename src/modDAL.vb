@@ -57,4 +57,10 @@ Friend Module modDAL
         Return ds
     End Function
 
+    ''' <summary>"0" when the first table has no row; else "-1" and the DataSet XML.</summary>
+    Friend Function FnRowResult(ByVal ds As DataSet) As String()
+        If ds.Tables(0).Rows.Count = 0 Then Return New String() {"0", ""}
+        Return New String() {"-1", ds.GetXml()}
+    End Function
+
 End Module

@@ -86,10 +86,6 @@ Public Class ARCDecreeDetailsTests
         Return FnSql("SELECT ""EntryStatus"" || ""ApprStatus"" || ""ApprNum"" FROM ""ARC_tDecreeMark"" WHERE ""AcctID"" = @p1 ORDER BY ""HDU_PK_ID""", strAcctID).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToArray()
     End Function
 
-    Private Shared Function FnPending(ByVal strMnuID As String, ByVal strAcctID As String) As DataRow
-        Return FnSql("SELECT * FROM ""TT_tUnAuth"" WHERE ""MnuID"" = @p1 AND ""KeyVal"" = @p2", strMnuID, "001|HL|" & strAcctID).Rows.Cast(Of DataRow)().FirstOrDefault()
-    End Function
-
     <Fact>
     Public Sub FetchNew_stops_on_an_invalid_key()
         FnSeedDecree("R100")

@@ -70,10 +70,6 @@ Public Class ARCFilingTests
         Return FnSql("SELECT * FROM ""ARC_tFileDetl"" WHERE ""BrID"" = '001' AND ""PrdID"" = 'HL' AND ""AcctID"" = @p1", strAcctID).Rows.Cast(Of DataRow)().FirstOrDefault()
     End Function
 
-    Private Shared Function FnPending(ByVal strMnuID As String, ByVal strAcctID As String) As DataRow
-        Return FnSql("SELECT * FROM ""TT_tUnAuth"" WHERE ""MnuID"" = @p1 AND ""KeyVal"" = @p2", strMnuID, "001|HL|" & strAcctID).Rows.Cast(Of DataRow)().FirstOrDefault()
-    End Function
-
     Private Const APPROVAL As String = "evMnuId=ARC02;evScrId=ARC02"
 
     <Fact>

@@ -75,10 +75,6 @@ Public Class OTSDetailTests
         Return FnSql("SELECT * FROM ""OTS_tAcctDetl"" WHERE ""AcctID"" = @p1", strAcctID).Rows.Cast(Of DataRow)().FirstOrDefault()
     End Function
 
-    Private Shared Function FnPending(ByVal strMnuID As String, ByVal strAcctID As String) As DataRow
-        Return FnSql("SELECT * FROM ""TT_tUnAuth"" WHERE ""MnuID"" = @p1 AND ""KeyVal"" = @p2", strMnuID, "001|HL|" & strAcctID).Rows.Cast(Of DataRow)().FirstOrDefault()
-    End Function
-
     <Fact>
     Public Sub FetchNew_gives_the_figures_at_the_cutoff_and_stops_on_a_failed_check()
         FnSeedOTS("O100")

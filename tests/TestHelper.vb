@@ -102,4 +102,9 @@ Friend Module TestHelper
         Return FnSql("SELECT max(""HDU_PK_ID"") FROM ""TT_tDraft"" WHERE ""MnuID"" = @p1 AND ""KeyVal"" = @p2", strMnuID, strKey).Rows(0)(0)
     End Function
 
+    ''' <summary>The pending entry of a menu for an account of branch 001, product HL; Nothing when none.</summary>
+    Friend Function FnPending(ByVal strMnuID As String, ByVal strAcctID As String) As DataRow
+        Return FnSql("SELECT * FROM ""TT_tUnAuth"" WHERE ""MnuID"" = @p1 AND ""KeyVal"" = @p2", strMnuID, "001|HL|" & strAcctID).Rows.Cast(Of DataRow)().FirstOrDefault()
+    End Function
+
 End Module

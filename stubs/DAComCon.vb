@@ -147,7 +147,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
         Private Shared Function FnParam(ByVal strName As String, ByVal objVal As Object) As NpgsqlParameter
             If objVal Is Nothing OrElse IsDBNull(objVal) OrElse TypeOf objVal Is String Then
                 Dim objPar As New NpgsqlParameter(strName, NpgsqlTypes.NpgsqlDbType.Unknown)
-                objPar.Value = If(String.IsNullOrEmpty(CStr(If(IsDBNull(objVal), "", objVal))), CObj(DBNull.Value), objVal)
+                objPar.Value = If(IsDBNull(objVal) OrElse String.IsNullOrEmpty(objVal), DBNull.Value, objVal)
                 Return objPar
             End If
             Return New NpgsqlParameter(strName, objVal)

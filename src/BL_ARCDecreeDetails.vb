@@ -47,7 +47,7 @@ Namespace BL_ARC
         ''' </summary>
         Public Function FnEPFValDate(ByVal strEPNo As String, ByVal strEPDt As String, ByVal strEPStatus As String, ByVal strXml As String) As String()
             If (strEPNo = "") <> (strEPDt = "") Then
-                Return New String() {"7", objXMLMsg.FuncAppendMessage("", "V305", "VALIDATION", objTdll.FNReadResource("V305", FnLang(strXml)), "")}
+                Return New String() {"7", FnAppendMsg("", "V305", "VALIDATION", FnLang(strXml))}
             End If
             Dim ds As DataSet = Nothing
             objXMLMsg.FuncGetXMLString(strXml, Nothing, ds, "", ScrXmlSchema)

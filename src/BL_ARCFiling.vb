@@ -47,7 +47,7 @@ Namespace BL_ARC
         Public Function FnChkARCAcctID(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strErrMsg As String, ByVal strLang As String, ByVal strMode As String) As String()
             Dim blnFiled As Boolean = objDB.FuncGetDataSet(strUnqID, "SELECT 1 FROM ""ARC_tFileDetl"" WHERE ""BrID"" = @p1 AND ""PrdID"" = @p2 AND ""AcctID"" = @p3", DAComCon.FnColln(strBrID, strPrdID, strAcctID)).Tables(0).Rows.Count > 0
             Dim strCode As String = If(blnFiled, "V275", "V274")
-            Return New String() {If(blnFiled, "-1", "0"), objXMLMsg.FuncAppendMessage(strErrMsg, strCode, "VALIDATION", objTdll.FNReadResource(strCode, strLang), "")}
+            Return New String() {If(blnFiled, "-1", "0"), FnAppendMsg(strErrMsg, strCode, "VALIDATION", strLang)}
         End Function
 
     End Class

@@ -32,7 +32,7 @@ Public Class BL_OTSDetail
         Dim dt As DataTable = New DAComCon().FuncGetDataSet(strUnqID, "SELECT 1 FROM ""OTS_tAcctDetl""" & KEYWHERE, DAComCon.FnColln(dr("BrID"), dr("PrdID"), dr("AcctID"))).Tables(0)
         If dt.Rows.Count = 0 Then Return New String() {"-1", clsXMLMessage.EMPTYERRMSG}
         Dim strLang As String = New THEMEPROCBSGEN.clsTHEMEPROCBSGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
-        Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V276", "VALIDATION", New THEMEPROCBSFRW.FRW.TTDeveloper.StrManip().FNReadResource("V276", strLang), "")}
+        Return New String() {"0", FnAppendMsg("", "V276", "VALIDATION", strLang)}
     End Function
 
     ' The branch, product and account checks of the filing screen, on the keyed OTS_tAcctDetl.

@@ -1,5 +1,4 @@
 Imports TTDataAccess.FRW.TTDataAccess
-Imports THEMEPROCBSFRW.FRW.TTXMLMessage
 
 Namespace DAL_ARC
 
@@ -16,7 +15,6 @@ Namespace DAL_ARC
         Private Shared ReadOnly ARCKEYS() As String = {"BrID", "PrdID", "AcctID"}
 
         Private objDB As New DAComCon
-        Private objXMLMsg As New clsXMLMessage
         Private objTdll As New THEMEPROCBSFRW.FRW.TTDeveloper.StrManip
 
         ' "-1" and a row with ARCAmt, the account's outstanding balance.
@@ -83,7 +81,7 @@ Namespace DAL_ARC
             Dim ds As DataSet = objDB.FuncGetDataSet(strUnqID, "SELECT ""GLHeadId"", ""GLHeadName"" FROM ""SAM_tGLHead"" ORDER BY ""GLHeadId""")
             If ds.Tables(0).Rows.Count > 0 Then Return New String() {"-1", ds.GetXml()}
             strCode = "V017"
-            Return New String() {"0", objXMLMsg.FuncAppendMessage(strErrMsg, strCode, "VALIDATION", objTdll.FNReadResource(strCode, strLang), "")}
+            Return New String() {"0", FnAppendMsg(strErrMsg, strCode, "VALIDATION", strLang)}
         End Function
 
         Private Sub FnWriteHist(ByVal strUnqID As String, ByVal ds As DataSet, ByVal strUsrID As String, ByVal strDt As String)

@@ -47,7 +47,7 @@ Public Class DAL_OTSDetail
         FnWriteRow(strUnqID, "OTS_tAcctDetl", ds, OTSKEYS.Concat(OTSCOLS).Concat({"RecStatus", "CrtdBy", "CrtdDt", "LstApprvdBy", "LstApprvdDt"}).ToArray())
         FnWriteHist(strUnqID, ds, ColnEntVar)
         Dim strLang As String = objGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
-        Return New String() {"-1", objXMLMsg.FuncAppendMessage("", "P006", "PROCESS", New THEMEPROCBSFRW.FRW.TTDeveloper.StrManip().FNReadResource("P006", strLang), "")}
+        Return New String() {"-1", FnAppendMsg("", "P006", "PROCESS", strLang)}
     End Function
 
     ' A change: the fields, the modified status and the send flag, stamped LstModBy/LstModDt.
@@ -85,11 +85,9 @@ Public Class DAL_OTSDetail
     ' "0" and V002 for an account that does not exist, "-1" when it has no settlement, else "1"
     ' and the settlement.
     Public Function FnKeyFiledValdtion(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-        Dim ColVal As Collection = DAComCon.FnColln(strBrID, strPrdID, strAcctID)
-        If objDB.FuncGetDataSet(strUnqID, "SELECT 1 FROM ""LON_tAcctMst""" & KEYWHERE, ColVal).Tables(0).Rows.Count = 0 Then
-            Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V002", "VALIDATION", clsXMLMessage.FnAssgnMsgParam("AcctID", New THEMEPROCBSFRW.FRW.TTDeveloper.StrManip().FNReadResource("V002", "en-US")), "")}
-        End If
-        Dim ds As DataSet = FnTables(strUnqID, SELOTS & """OTS_tAcctDetl""" & KEYWHERE, ColVal, "OTS_tAcctDetl")
+        Dim StrChk() As String = New BL_ARC.clsBL_ARCFiling().FnChk_BrdPrdAcct(strUnqID, strBrID, strPrdID, strAcctID, "", "en-US", 3)
+        If StrChk(0) = "0" Then Return StrChk
+        Dim ds As DataSet = FnTables(strUnqID, SELOTS & """OTS_tAcctDetl""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID), "OTS_tAcctDetl")
         Return New String() {If(ds.Tables(0).Rows.Count = 0, "-1", "1"), ds.GetXml()}
     End Function
 
@@ -145,7 +143,7 @@ Public Class DAL_OTSDetail
     End Function
 
     Private Function FnNoRecord() As String()
-        Return New String() {"0", objXMLMsg.FuncAppendMessage("", "V017", "VALIDATION", New THEMEPROCBSFRW.FRW.TTDeveloper.StrManip().FNReadResource("V017", "en-US"), "")}
+        Return New String() {"0", FnAppendMsg("", "V017", "VALIDATION", "en-US")}
     End Function
 
 End Class

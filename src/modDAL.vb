@@ -63,4 +63,9 @@ Friend Module modDAL
         Return New String() {"-1", ds.GetXml()}
     End Function
 
+    ''' <summary>strErrMsg with the message strCode, its text read in strLang.</summary>
+    Friend Function FnAppendMsg(ByVal strErrMsg As String, ByVal strCode As String, ByVal strType As String, ByVal strLang As String) As String
+        Return New THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage().FuncAppendMessage(strErrMsg, strCode, strType, New THEMEPROCBSFRW.FRW.TTDeveloper.StrManip().FNReadResource(strCode, strLang), "")
+    End Function
+
 End Module

@@ -847,8 +847,8 @@ Public Class OM_OTSDetail
 
                         'Code to check whether a Edit Saved record is in a record-mod-status in Unauthorize. There by else record can be modified
                         StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strScreen, strScrMnVal, strReversalBrId)
-                        ' A 0 stops the edit with V038.
-                        If StrRet(0) = "0" Then
+                        ' A change pending in the unauthorised store stops the edit with V038.
+                        If StrRet(0) <> "0" Then
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V038", "VALIDATION", objTDll.FNReadResource("V038", strlang, "MSG"), "")
                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                             Return StrRet

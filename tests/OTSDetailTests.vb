@@ -136,7 +136,7 @@ Public Class OTSDetailTests
     End Sub
 
     <Fact>
-    Public Sub FetchModify_returns_the_pending_change_or_stops()
+    Public Sub FetchModify_returns_the_pending_change_or_the_stored_settlement()
         FnSeedOTS("O140")
         FnSeedOTS("O141")
         FnNeedApproval("OTS02")
@@ -146,8 +146,13 @@ Public Class OTSDetailTests
         Assert.Equal("1900", CStr(FnDS(StrRet(1)).Tables("TBLCONTROL").Rows(0)("OTint")))
         Assert.Equal("N", FnEv(StrRet(1), "evRecModifiedStatus"))
         FnRun("FnSetToDB", "NC", "O141")
-        StrRet = FnRun("FnFetchFrmDB", "M", "O141")
-        Assert.Equal({"V038"}, FnCodes(StrRet(1)))
+        FnRun("FnSetToDB", "MC", "O141", , , "1700")
+        StrRet = FnRun("FnFetchFrmDB", "M", "O141", , , "")
+        Dim ds As DataSet = FnDS(StrRet(1))
+        Assert.Equal("-1", StrRet(0))
+        Assert.Equal("1700.00", CStr(ds.Tables("OTS_tAcctDetl").Rows(0)("OTint")))
+        Assert.Equal(New Object() {"001", "2026-12-16"}, {ds.Tables("TBLCONTROL").Rows(0)("OprBrID"), ds.Tables("TBLCONTROL").Rows(0)("BusinessDt")})
+        Assert.Equal("N", FnEv(StrRet(1), "evRecModifiedStatus"))
     End Sub
 
     <Fact>

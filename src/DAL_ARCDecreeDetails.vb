@@ -69,7 +69,8 @@ Namespace DAL_ARC
         ''' Writes a marking row of the decree fields in the screen DataSet XML with the status flags
         ''' given (entry, approval, count) and, for an effective entry (strEntry "Y"), the decree
         ''' fields into ARC_tFileDetl, stamped with the user and time (and the approval stamps the
-        ''' XML carries). "-1" when the account is filed; else "0" and V274.
+        ''' XML carries). An MC on a menu that needs approval is not yet effective: A writes it.
+        ''' "-1" when the account is filed; else "0" and V274.
         ''' </summary>
         Public Function FnInsertMarking(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXml As String, ByVal strDt As String, ByVal strUsrID As String, ByVal strEntry As String, ByVal strAppr As String, ByVal intNum As Integer, ByVal strAllowOverride As String, ByVal strMode As String, ByVal strLang As String, ByVal strKey As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
             If objDB.FuncGetDataSet(strUnqID, "SELECT 1 FROM ""ARC_tFileDetl""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID)).Tables(0).Rows.Count = 0 Then
@@ -83,7 +84,7 @@ Namespace DAL_ARC
                 FnSetField(ds, objField.Name, objField.Value)
             Next
             FnWriteRow(strUnqID, "ARC_tDecreeMark", ds, ARCKEYS.Concat(DECREECOLS).Concat({"EntryStatus", "ApprStatus", "ApprNum", "MrkMode", "MrkBy", "MrkDt"}).ToArray())
-            If strEntry = "Y" Then FnWriteRow(strUnqID, "ARC_tFileDetl", ds, DECREECOLS.Concat({"LstModBy", "LstModDt", "LstApprvdBy", "LstApprvdDt"}).ToArray(), ARCKEYS)
+            If strEntry = "Y" AndAlso (strMode <> "MC" OrElse New THEMEPROCBSFRW.FRW.TTUnAuthorized.TTUnAuthorized().FnChkApprv(strUnqID, strMnuID)(0) = "0") Then FnWriteRow(strUnqID, "ARC_tFileDetl", ds, DECREECOLS.Concat({"LstModBy", "LstModDt", "LstApprvdBy", "LstApprvdDt"}).ToArray(), ARCKEYS)
             Return New String() {"-1", ""}
         End Function
 

@@ -148,7 +148,7 @@ CREATE TABLE "OTS_tAcctDetlHist" (
 
 -- Decree details of a filed account (OM_ARCDecreeDetails): one marking row a save, approval,
 -- rejection or deletion, with its status flags; the decree fields of an effective entry
--- ("EntryStatus" 'Y') are written into ARC_tFileDetl too.
+-- ("EntryStatus" 'Y', but not an MC waiting for approval) are written into ARC_tFileDetl too.
 CREATE TABLE "ARC_tDecreeMark" (
     "HDU_PK_ID" serial PRIMARY KEY,
     "BrID" varchar(10) NOT NULL,

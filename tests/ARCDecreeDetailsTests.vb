@@ -158,23 +158,26 @@ Public Class ARCDecreeDetailsTests
     End Sub
 
     <Fact>
-    Public Sub Approve_and_Reject_the_pending_decree()
+    Public Sub Approve_makes_the_pending_decree_live_and_Reject_leaves_the_record()
         FnSeedDecree("R150")
-        FnSeedDecree("R151")
         FnNeedApproval("ARD02")
         FnRun("FnSetToDB", "NC", "R150", APPROVAL, , ";EPNo=EP/6;EPDt=2026-11-20")
-        FnRun("FnSetToDB", "NC", "R151", APPROVAL, , ";EPNo=EP/7;EPDt=2026-11-20")
         Dim StrRet() As String = FnRun("FnSetToDB", "A", "R150", APPROVAL)
         Assert.Equal({"V040"}, FnCodes(StrRet(1)))
         StrRet = FnRun("FnSetToDB", "A", "R150", APPROVAL & ";evUsrId=CHECKER")
         Assert.Equal({"P003"}, FnCodes(StrRet(1)))
-        Assert.Equal(New Object() {"EP/6", "CHECKER"}, {FnRecord("R150")("EPNo"), FnRecord("R150")("LstApprvdBy")})
-        Assert.Equal({"NY0", "YN1"}, FnMarks("R150"))
-        Assert.Null(FnPending("ARD02", "R150"))
-        StrRet = FnRun("FnSetToDB", "R", "R151", APPROVAL & ";evUsrId=CHECKER")
+        StrRet = FnRun("FnSetToDB", "MC", "R150", APPROVAL, , ";EPNo=EP/66;EPDt=2026-11-20")
+        Assert.Equal({"P001"}, FnCodes(StrRet(1)))
+        Assert.Equal("EP/6", CStr(FnRecord("R150")("EPNo")))
+        Assert.NotNull(FnPending("ARD02", "R150"))
+        FnRun("FnSetToDB", "A", "R150", APPROVAL & ";evUsrId=CHECKER")
+        Assert.Equal(New Object() {"EP/66", "CHECKER"}, {FnRecord("R150")("EPNo"), FnRecord("R150")("LstApprvdBy")})
+        FnRun("FnSetToDB", "MC", "R150", APPROVAL, , ";EPNo=EP/67;EPDt=2026-11-20")
+        StrRet = FnRun("FnSetToDB", "R", "R150", APPROVAL & ";evUsrId=CHECKER")
         Assert.Equal({"P004"}, FnCodes(StrRet(1)))
-        Assert.Equal("", CStr(FnRecord("R151")("EPNo")))
-        Assert.Null(FnPending("ARD02", "R151"))
+        Assert.Equal("EP/66", CStr(FnRecord("R150")("EPNo")))
+        Assert.Null(FnPending("ARD02", "R150"))
+        Assert.Equal({"NY0", "YN1", "YY0", "YN1", "YY0", "NY0"}, FnMarks("R150"))
     End Sub
 
     <Fact>

@@ -1,6 +1,8 @@
 ' Stand-in for the framework's maker/checker store (THEMEPROCBSFRW.FRW.TTUnAuthorized): a small
 ' working replacement. One pending entry per menu and record key ("BrID|PrdID|AcctID"), holding
 ' the screen XML in its first column XmlStr, in the table "TT_tUnAuth" (stubs/framework.sql).
+' Only a menu that needs approval (TT_tMnuApprv) gets entries: for any other, FnInsertUnAuth
+' stores nothing and answers "-1".
 ' Every call runs on the connection and transaction of the unique id it is given.
 Imports TTDataAccess.FRW.TTDataAccess
 
@@ -20,8 +22,10 @@ Namespace THEMEPROCBSFRW.FRW.TTUnAuthorized
             Return New String() {If(ds.Tables(0).Rows.Count = 0, "0", "1"), ""}
         End Function
 
-        ' A new entry for the menu and key, in place of any entry it had.
+        ' A new entry for the menu and key, in place of any entry it had; none for a menu that
+        ' needs no approval.
         Public Function FnInsertUnAuth(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strKey As String, ByVal strBrID As String, ByVal strDispFld As String, ByVal strUsrID As String, ByVal strDt As String, ByVal strXml As String) As String()
+            If FnChkApprv(strUnqID, strMnuID)(0) = "0" Then Return New String() {"-1", ""}
             FnDeleteUnAuth(strUnqID, strMnuID, strKey, strBrID)
             objDB.FuncExecute(strUnqID, "INSERT INTO ""TT_tUnAuth"" (""MnuID"", ""KeyVal"", ""BrID"", ""DispFld"", ""XmlStr"", ""CrtdBy"", ""CrtdDt"") VALUES (@p1, @p2, @p3, @p4, @p5, @p6, @p7)", DAComCon.FnColln(strMnuID, strKey, strBrID, strDispFld, strXml, strUsrID, strDt))
             Return New String() {"-1", ""}

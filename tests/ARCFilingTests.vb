@@ -120,23 +120,29 @@ Public Class ARCFilingTests
     <Fact>
     Public Sub FetchPending_and_History_by_their_HDU_PK_ID()
         FnSeedAcct("F130")
+        FnSeedAcct("F131")
         FnSql("INSERT INTO ""SAM_tScrSetting"" VALUES ('ARC01', 'Y') ON CONFLICT DO NOTHING")
         FnRun("FnSetToDB", "NC", "F130")
         Dim strHist As String = FnSql("SELECT ""HDU_PK_ID"" FROM ""ARC_tFileDetlHist"" WHERE ""AcctID"" = 'F130'").Rows(0)(0)
         Dim StrRet() As String = FnRun("FnFetchFrmDB", "H", "F130", , , strHist)
         Assert.Equal({"-1", "first"}, {StrRet(0), CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks"))})
-        StrRet = FnRun("FnFetchFrmDB", "U", "F130", , , FnPending("ARC01", "F130")("HDU_PK_ID"))
+        FnNeedApproval("ARC02")
+        FnRun("FnSetToDB", "NC", "F131", APPROVAL)
+        StrRet = FnRun("FnFetchFrmDB", "U", "F131", APPROVAL, , FnPending("ARC02", "F131")("HDU_PK_ID"))
         Assert.Equal("first", CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks")))
     End Sub
 
     <Fact>
-    Public Sub SaveModify_changes_the_record_or_waits_for_approval()
+    Public Sub SaveModify_changes_the_record_that_M_then_gives_or_waits_for_approval()
         FnSeedAcct("F140")
         FnSeedAcct("F141")
         FnRun("FnSetToDB", "NC", "F140")
         Dim StrRet() As String = FnRun("FnSetToDB", "MC", "F140", , "second")
         Assert.Equal({"-1", "P001"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
         Assert.Equal("second", CStr(FnRecord("F140")("Remarks")))
+        StrRet = FnRun("FnFetchFrmDB", "M", "F140")
+        Assert.Equal("second", CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks")))
+        Assert.NotEqual("U", FnEv(StrRet(1), "evRecStatus"))
         FnNeedApproval("ARC02")
         FnRun("FnSetToDB", "NC", "F141", APPROVAL)
         FnRun("FnSetToDB", "MC", "F141", APPROVAL, "second")
@@ -186,12 +192,13 @@ Public Class ARCFilingTests
     <Fact>
     Public Sub Delete_removes_the_record_and_its_pending_entries()
         FnSeedAcct("F180")
-        FnRun("FnSetToDB", "NC", "F180")
-        Assert.NotNull(FnPending("ARC01", "F180"))
-        Dim StrRet() As String = FnRun("FnDeleteFrmDB", "D", "F180")
+        FnNeedApproval("ARC02")
+        FnRun("FnSetToDB", "NC", "F180", APPROVAL)
+        Assert.NotNull(FnPending("ARC02", "F180"))
+        Dim StrRet() As String = FnRun("FnDeleteFrmDB", "D", "F180", APPROVAL)
         Assert.Equal({"-1", "P002"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
         Assert.Null(FnRecord("F180"))
-        Assert.Null(FnPending("ARC01", "F180"))
+        Assert.Null(FnPending("ARC02", "F180"))
     End Sub
 
     <Fact>

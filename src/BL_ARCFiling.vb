@@ -15,7 +15,6 @@ Namespace BL_ARC
 
         Private objDB As New DAComCon
         Private objXMLMsg As New clsXMLMessage
-        Private objTdll As New THEMEPROCBSFRW.FRW.TTDeveloper.StrManip
 
         ''' <summary>
         ''' Checks strValue as the branch (intWhat 1 or 11), as a product of strBrID (2 or 22) or as an
@@ -32,12 +31,11 @@ Namespace BL_ARC
                     strSql = "SELECT 1 FROM ""SAM_tProductMst"" WHERE ""BrID"" = @p1 AND ""PrdID"" = @p3"
                     strField = "PrdID"
                 Case Else
-                    strSql = "SELECT 1 FROM ""LON_tAcctMst"" WHERE ""BrID"" = @p1 AND ""PrdID"" = @p2 AND ""AcctID"" = @p3"
+                    strSql = "SELECT 1 FROM ""LON_tAcctMst""" & KEYWHERE
                     strField = "AcctID"
             End Select
             If objDB.FuncGetDataSet(strUnqID, strSql, DAComCon.FnColln(strBrID, strPrdID, strValue)).Tables(0).Rows.Count > 0 Then Return New String() {"-1", strErrMsg}
-            Dim strText As String = clsXMLMessage.FnAssgnMsgParam(clsXMLMessage.FnReadCaption(ScrXmlCaption, "ARC_tFileDetl", strField), objTdll.FNReadResource("V002", strLang))
-            Return New String() {"0", objXMLMsg.FuncAppendMessage(strErrMsg, "V002", "VALIDATION", strText, "")}
+            Return New String() {"0", objXMLMsg.FuncAppendMessage(strErrMsg, "V002", "VALIDATION", objXMLMsg.FnGetMsg("V002", strLang, strField, "ARC_tFileDetl", ScrXmlCaption), "")}
         End Function
 
         ''' <summary>
@@ -45,7 +43,7 @@ Namespace BL_ARC
         ''' that stops strMode: already filed (V275) for a new filing, not filed (V274) otherwise.
         ''' </summary>
         Public Function FnChkARCAcctID(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strErrMsg As String, ByVal strLang As String, ByVal strMode As String) As String()
-            Dim blnFiled As Boolean = objDB.FuncGetDataSet(strUnqID, "SELECT 1 FROM ""ARC_tFileDetl"" WHERE ""BrID"" = @p1 AND ""PrdID"" = @p2 AND ""AcctID"" = @p3", DAComCon.FnColln(strBrID, strPrdID, strAcctID)).Tables(0).Rows.Count > 0
+            Dim blnFiled As Boolean = objDB.FuncGetDataSet(strUnqID, "SELECT 1 FROM ""ARC_tFileDetl""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID)).Tables(0).Rows.Count > 0
             Dim strCode As String = If(blnFiled, "V275", "V274")
             Return New String() {If(blnFiled, "-1", "0"), FnAppendMsg(strErrMsg, strCode, "VALIDATION", strLang)}
         End Function

@@ -39,7 +39,7 @@ Namespace DAL_ARC
             FnSetField(ds, "CrtdBy", strUsrID)
             FnSetField(ds, "CrtdDt", strDt)
             FnWriteRow(strUnqID, "ARC_tFileDetl", ds, ARCCOLS.Concat({"CrtdBy", "CrtdDt"}).ToArray())
-            If strIsHistory = "Y" Then FnWriteHist(strUnqID, ds, strUsrID, strDt)
+            If strIsHistory = "Y" Then FnWriteHist(strUnqID, "ARC_tFileDetlHist", ds, ARCCOLS, strUsrID, strDt)
             Return New String() {"-1", ""}
         End Function
 
@@ -59,7 +59,7 @@ Namespace DAL_ARC
             If strStatus = "R" Then arrCols = {"RecModifiedStatus"}
             If strStatus = "N" Then arrCols = ARCCOLS.Except(ARCKEYS).Concat(arrCols).ToArray()
             Dim intRows As Integer = FnWriteRow(strUnqID, "ARC_tFileDetl", dsMark, arrCols, ARCKEYS)
-            If intRows > 0 AndAlso strStatus = "N" AndAlso strIsHistory = "Y" Then FnWriteHist(strUnqID, ds, strUsrID, strDt)
+            If intRows > 0 AndAlso strStatus = "N" AndAlso strIsHistory = "Y" Then FnWriteHist(strUnqID, "ARC_tFileDetlHist", ds, ARCCOLS, strUsrID, strDt)
             Return New String() {If(intRows > 0, "-1", "0"), ""}
         End Function
 
@@ -83,13 +83,6 @@ Namespace DAL_ARC
             strCode = "V017"
             Return New String() {"0", FnAppendMsg(strErrMsg, strCode, "VALIDATION", strLang)}
         End Function
-
-        Private Sub FnWriteHist(ByVal strUnqID As String, ByVal ds As DataSet, ByVal strUsrID As String, ByVal strDt As String)
-            Dim dsHist As DataSet = ds.Copy()
-            FnSetField(dsHist, "HistBy", strUsrID)
-            FnSetField(dsHist, "HistDt", strDt)
-            FnWriteRow(strUnqID, "ARC_tFileDetlHist", dsHist, ARCCOLS.Concat({"HistBy", "HistDt"}).ToArray())
-        End Sub
 
     End Class
 

@@ -45,7 +45,7 @@ Public Class DAL_OTSDetail
         FnSetField(ds, "CrtdBy", objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"))
         FnSetField(ds, "CrtdDt", objGen.FnRtnEntColValue(ColnEntVar, "evLogDt"))
         FnWriteRow(strUnqID, "OTS_tAcctDetl", ds, OTSKEYS.Concat(OTSCOLS).Concat({"RecStatus", "CrtdBy", "CrtdDt", "LstApprvdBy", "LstApprvdDt"}).ToArray())
-        FnWriteHist(strUnqID, ds, ColnEntVar)
+        FnWriteOTSHist(strUnqID, ds, ColnEntVar)
         Dim strLang As String = objGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
         Return New String() {"-1", FnAppendMsg("", "P006", "PROCESS", strLang)}
     End Function
@@ -125,15 +125,12 @@ Public Class DAL_OTSDetail
         FnSetField(ds, strStat1, strVal1)
         FnSetField(ds, strStat2, strVal2)
         Dim intRows As Integer = FnWriteRow(strUnqID, "OTS_tAcctDetl", ds, arrCols.Concat({strStat1, strStat2}).ToArray(), OTSKEYS)
-        If intRows > 0 AndAlso blnHist Then FnWriteHist(strUnqID, ds, ColnEntVar)
+        If intRows > 0 AndAlso blnHist Then FnWriteOTSHist(strUnqID, ds, ColnEntVar)
         Return New String() {If(intRows > 0, "-1", "0"), ""}
     End Function
 
-    Private Sub FnWriteHist(ByVal strUnqID As String, ByVal ds As DataSet, ByVal ColnEntVar() As Collection)
-        Dim dsHist As DataSet = ds.Copy()
-        FnSetField(dsHist, "HistBy", objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"))
-        FnSetField(dsHist, "HistDt", objGen.FnRtnEntColValue(ColnEntVar, "evLogDt"))
-        FnWriteRow(strUnqID, "OTS_tAcctDetlHist", dsHist, OTSKEYS.Concat(OTSCOLS).Concat({"HistBy", "HistDt"}).ToArray())
+    Private Sub FnWriteOTSHist(ByVal strUnqID As String, ByVal ds As DataSet, ByVal ColnEntVar() As Collection)
+        FnWriteHist(strUnqID, "OTS_tAcctDetlHist", ds, OTSKEYS.Concat(OTSCOLS), objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"), objGen.FnRtnEntColValue(ColnEntVar, "evLogDt"))
     End Sub
 
     Private Function FnScreenDS(ByVal strXml As String, ByRef ColnEntVar() As Collection) As DataSet

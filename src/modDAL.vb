@@ -37,6 +37,17 @@ Friend Module modDAL
     End Function
 
     ''' <summary>
+    ''' Writes a history row of strTable from the screen DataSet ds: the columns arrCols, stamped
+    ''' HistBy strUsrID and HistDt strDt.
+    ''' </summary>
+    Friend Sub FnWriteHist(ByVal strUnqID As String, ByVal strTable As String, ByVal ds As DataSet, ByVal arrCols As IEnumerable(Of String), ByVal strUsrID As String, ByVal strDt As String)
+        Dim dsHist As DataSet = ds.Copy()
+        FnSetField(dsHist, "HistBy", strUsrID)
+        FnSetField(dsHist, "HistDt", strDt)
+        FnWriteRow(strUnqID, strTable, dsHist, arrCols.Concat({"HistBy", "HistDt"}).ToArray())
+    End Sub
+
+    ''' <summary>
     ''' Sets a field on the first table of ds, adding the column when it is not there.
     ''' </summary>
     Friend Sub FnSetField(ByVal ds As DataSet, ByVal strCol As String, ByVal strValue As String)

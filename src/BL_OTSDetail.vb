@@ -25,13 +25,13 @@ Public Class BL_OTSDetail
         Return FnChkKey(strXml, strUnqID, 3, "AcctID")
     End Function
 
-    ' "0" and V276 when a settlement is recorded for the account, "-1" when none.
+    ' "0" and V276 when a settlement is recorded for the account, "-1" and V017 when none.
     Public Function FnChkAcctIDExists(ByVal strXml As String, ByVal strUnqID As String) As String()
         Dim ColnEntVar() As Collection = Nothing
         Dim dr As DataRow = FnKeyRow(strXml, ColnEntVar)
         Dim dt As DataTable = New DAComCon().FuncGetDataSet(strUnqID, "SELECT 1 FROM ""OTS_tAcctDetl""" & KEYWHERE, DAComCon.FnColln(dr("BrID"), dr("PrdID"), dr("AcctID"))).Tables(0)
-        If dt.Rows.Count = 0 Then Return New String() {"-1", clsXMLMessage.EMPTYERRMSG}
         Dim strLang As String = New THEMEPROCBSGEN.clsTHEMEPROCBSGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
+        If dt.Rows.Count = 0 Then Return New String() {"-1", FnAppendMsg("", "V017", "VALIDATION", strLang)}
         Return New String() {"0", FnAppendMsg("", "V276", "VALIDATION", strLang)}
     End Function
 

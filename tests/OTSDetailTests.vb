@@ -153,6 +153,9 @@ Public Class OTSDetailTests
         Assert.Equal("1700.00", CStr(ds.Tables("OTS_tAcctDetl").Rows(0)("OTint")))
         Assert.Equal(New Object() {"001", "2026-12-16"}, {ds.Tables("TBLCONTROL").Rows(0)("OprBrID"), ds.Tables("TBLCONTROL").Rows(0)("BusinessDt")})
         Assert.Equal("N", FnEv(StrRet(1), "evRecModifiedStatus"))
+        FnSeedOTS("O142")
+        StrRet = FnRun("FnFetchFrmDB", "M", "O142", , , "")
+        Assert.Equal({"0", "V017"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
     End Sub
 
     <Fact>

@@ -73,9 +73,8 @@ Namespace DAL_ARC
         ''' "-1" when the account is filed; else "0" and V274.
         ''' </summary>
         Public Function FnInsertMarking(ByVal strUnqID As String, ByVal strMnuID As String, ByVal strXml As String, ByVal strDt As String, ByVal strUsrID As String, ByVal strEntry As String, ByVal strAppr As String, ByVal intNum As Integer, ByVal strAllowOverride As String, ByVal strMode As String, ByVal strLang As String, ByVal strKey As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            If objDB.FuncGetDataSet(strUnqID, "SELECT 1 FROM ""ARC_tFileDetl""" & KEYWHERE, DAComCon.FnColln(strBrID, strPrdID, strAcctID)).Tables(0).Rows.Count = 0 Then
-                Return New String() {"0", FnAppendMsg("", "V274", "VALIDATION", strLang)}
-            End If
+            Dim StrChk() As String = New BL_ARC.clsBL_ARCFiling().FnChkARCAcctID(strUnqID, strBrID, strPrdID, strAcctID, "", strLang, strMode)
+            If StrChk(0) = "0" Then Return StrChk
             Dim ds As DataSet = objTdll.FnXMLToDS(strXml)
             For Each objField In {New With {.Name = "BrID", .Value = strBrID}, New With {.Name = "PrdID", .Value = strPrdID}, New With {.Name = "AcctID", .Value = strAcctID},
                                   New With {.Name = "EntryStatus", .Value = strEntry}, New With {.Name = "ApprStatus", .Value = strAppr}, New With {.Name = "ApprNum", .Value = CStr(intNum)},

@@ -416,7 +416,7 @@ Public Class OM_ARCDecreeDetails
                     StrLclRet = objBL.FnKeyFiledValdtion(strunqid, XMLStr, strBrID, strPrdID, strAcctID)
                     If StrLclRet(0) = "0" Then
                         StrErrMsg = StrLclRet(1)
-                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, Me.dsobj, StrErrMsg)
+                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrLclRet(0) = "0"
                         Return StrLclRet
                     End If
@@ -464,7 +464,7 @@ Public Class OM_ARCDecreeDetails
                     Else
                         StrStatus(0) = "1"
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objthedll.FNReadResource("V017", strLang, "MSG"), "")
-                        StrStatus(1) = objxmlmsg.FuncSetXMLString(colnEntVar, Me.dsobj, StrErrMsg)
+                        StrStatus(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrStatus
                     End If
 
@@ -537,7 +537,6 @@ Public Class OM_ARCDecreeDetails
                     objBL.ScrXmlSchema = _ScrXmlSchema
                     objBL.ScrXmlCaption = _ScrXmlCaption
                     StrLclRet = objBL.FnValDate(objTHEMEPROCBSGEN.FnRtnEntColValue(colnEntVar, "evBusnsDt"), dsFD.Tables("ARC_tFileDetl").Rows(0).Item("DecreeDt"), dsFD.Tables("ARC_tFileDetl").Rows(0).Item("ARCDt"), XMLStr)
-                    StrLclRet(0) = "-1"
                     If StrLclRet(0) = "-1" Then
                         objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.TXN_READCOMMITTED)
                         ' TxnFlag marks an open transaction. Every path that commits or rolls back
@@ -566,6 +565,8 @@ Public Class OM_ARCDecreeDetails
 
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang, "MSG"), "")
                                 StrRet(0) = "-1"
+                            Else
+                                strStat = "0"
                             End If
 
 
@@ -582,6 +583,8 @@ Public Class OM_ARCDecreeDetails
 
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
                                 StrRet(0) = "-1"
+                            Else
+                                strStat = "0"
                             End If
 
 
@@ -638,7 +641,7 @@ Public Class OM_ARCDecreeDetails
 
                         End If
                         ' strStat starts at "-1" and any failed step sets it to "0". The save
-                        ' commits only when no step has failed.
+                        ' commits only when no step has failed, and the caller gets that code.
                         If strStat = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             StrRet(0) = "-1"
@@ -648,6 +651,7 @@ Public Class OM_ARCDecreeDetails
                             StrRet(0) = "0"
                             TxnFlag = False
                         End If
+                        StrLclRet(0) = StrRet(0)
 
                     ElseIf StrLclRet(0) = "0" Then
                         StrErrMsg = StrLclRet(1)
@@ -758,23 +762,24 @@ Public Class OM_ARCDecreeDetails
                         If strStat = "-1" Then
                             objDATxn.FuncCommitTransaction(strunqid)
                             TxnFlag = False
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrRet(0) = "0"
                         End If
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
                     ElseIf StrRetMarking(0) = "0" Then
                         'Date validations
                         StrErrMsg = StrRetMarking(1)
-                        StrLclRet(0) = "1"
+                        StrRet(0) = "1"
                     Else
                         StrMsgParamD = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, strTblName, "DecreeDt")
                         StrMsgParamA = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, strTblName, "ARCDt")
                         strerrmsg1 = objthedll.FNReadResource("V005", strLang, "MSG")
                         Dim StrMsgParam2 As String = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParamD & "|" & StrMsgParamA, strerrmsg1)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V005", "VALIDATION", StrMsgParam2, "")
-                        StrLclRet(0) = "1"
+                        StrRet(0) = "1"
                     End If
 
 
@@ -850,6 +855,7 @@ Public Class OM_ARCDecreeDetails
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, straction, "PROCESS", objthedll.FNReadResource(straction, strLang, "MSG"), "")
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -953,17 +959,18 @@ Public Class OM_ARCDecreeDetails
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
-
+            Throw
         Finally
-            ' This is also reached after an exception. The Catch block neither rethrows nor
-            ' returns, so the caller then receives Nothing. The connection keyed by strunqid is
-            ' closed on every path.
+            ' This is also reached after an exception, which the Catch block rethrows. An open
+            ' transaction is rolled back, and the connection keyed by strunqid is closed on
+            ' every path.
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
@@ -1505,6 +1512,7 @@ Public Class OM_ARCDecreeDetails
             Return StrRet
 
         Catch ex As Exception
+            objTxn.FuncCloseConnection(struniqueid)
             Throw
         End Try
     End Function
@@ -1591,7 +1599,9 @@ Public Class OM_ARCDecreeDetails
                 dsBRFILE = objTdll.FnXMLToDS(strBsnsXML)
                 Dim intrrow As Integer = dsBRFILE.Tables(0).Rows.Count - 1
                 For indx As Integer = 0 To intrrow
-
+                    ' The For limit is fixed at the start, so the loop stops here once removals
+                    ' have shrunk the table.
+                    If indx > intrrow Then Exit For
                     ' Removes Auto rows of BOXML that belong to the same branch but another
                     ' account. A row that is not the last one is removed only when the next row is
                     ' for a different account.
@@ -1843,18 +1853,30 @@ Public Class OM_ARCDecreeDetails
             OprtnType = dsodbsnsxml.Tables(0).Rows(0)("OprtnType")
             strPrdID = dsodbsnsxml.Tables(0).Rows(0)("PrdID")
 
+            ' The amounts are fetched whether or not an apportionment was saved. LS12 and LS25
+            ' pass the ledger ValueDt as the second date. Other screens pass the business date
+            ' twice.
+            If strScrID = "LS12" Or strScrID = "LS25" Then
+                dsODamt = objTdll.FnXMLToDS(ObjApprptn.FnGetODAmt_Colln(struniqueid, dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("AcctID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("PrdID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("BrID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("OprID"), strBusnDt, dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("ValueDt"), OprtnType, dsLon.Tables("TBLCONTROL").Rows(0)("RepayAmt")))
+            Else
+                dsODamt = objTdll.FnXMLToDS(ObjApprptn.FnGetODAmt_Colln(struniqueid, dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("AcctID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("PrdID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("BrID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("OprID"), strBusnDt, strBusnDt, OprtnType, dsLon.Tables("TBLCONTROL").Rows(0)("RepayAmt")))
+            End If
+
             If strActApp <> "" Then
                 dsODamttxn = objTdll.FnXMLToDS(strActApp)
                 dvods = New DataView(dsODamttxn.Tables(0))
                 dvods.Table.DefaultView.RowFilter = "AcctID='" & dsLon.Tables("LON_tInstLdgrHdr").Rows(0).Item("AcctID") & "' and PrdID='" & dsLon.Tables("LON_tInstLdgrHdr").Rows(0).Item("PrdID") & "' and BrID='" & dsLon.Tables("LON_tInstLdgrHdr").Rows(0).Item("BrID") & "'"
 
                 ' This runs only when the saved apportionment already holds rows for this account.
-                ' Those rows are removed so the amounts fetched below take their place instead of
+                ' Those rows are removed so the amounts fetched above take their place instead of
                 ' being added twice. dsout1 keeps the full saved XML so the removed amounts can
                 ' still be carried over.
                 If dvods.Table.DefaultView.Count > 0 Then
                     intVal = dsODamttxn.Tables(0).Rows.Count - 1
                     For indx = 0 To intVal
+                        ' The For limit is fixed at the start, so the loop stops here once
+                        ' removals have shrunk the table.
+                        If indx > intVal Then Exit For
                         ' A match at the last index is handled by the ElseIf, which removes the
                         ' row and leaves the loop at once.
                         If (dsODamttxn.Tables(0).Rows(indx)("BrID") = dsLon.Tables("LON_tInstLdgrHdr").Rows(0).Item("BrID")) And (dsODamttxn.Tables(0).Rows(indx)("PrdID") = dsLon.Tables("LON_tInstLdgrHdr").Rows(0).Item("PrdID")) And (dsODamttxn.Tables(0).Rows(indx)("AcctID") = dsLon.Tables("LON_tInstLdgrHdr").Rows(0).Item("AcctID")) And indx < intVal Then
@@ -1879,27 +1901,20 @@ Public Class OM_ARCDecreeDetails
                     End If
                 End If
 
-                ' LS12 and LS25 pass the ledger ValueDt as the second date. Other screens pass the
-                ' business date twice.
-                If strScrID = "LS12" Or strScrID = "LS25" Then
-                    dsODamt = objTdll.FnXMLToDS(ObjApprptn.FnGetODAmt_Colln(struniqueid, dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("AcctID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("PrdID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("BrID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("OprID"), strBusnDt, dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("ValueDt"), OprtnType, dsLon.Tables("TBLCONTROL").Rows(0)("RepayAmt")))
-                Else
-                    dsODamt = objTdll.FnXMLToDS(ObjApprptn.FnGetODAmt_Colln(struniqueid, dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("AcctID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("PrdID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("BrID"), dsLon.Tables("LON_tInstLdgrHdr").Rows(0)("OprID"), strBusnDt, strBusnDt, OprtnType, dsLon.Tables("TBLCONTROL").Rows(0)("RepayAmt")))
-                End If
-
                 If strScrID = "LS85" Then
                     Fn_SAM_sFrameChrgs_chl(struniqueid, dsLon, "BCSH", dsODamt)
                 End If
 
                 ' ApprRec rows of the fresh amounts and of the earlier apportionment (dsout1) are
                 ' paired by position, not by key, so dsout1 needs a row at every index this loop
-                ' reaches. When a pair agrees on branch, product, account and operation type, the
-                ' amount keyed earlier is carried into the new row. It is used up against the
-                ' previous pending amount first and the current pending amount second. Example:
-                ' OptnAmt 60, PrevPendingAmt 100 and CurrPendingAmt 80 give PrevPendingAmt 40,
-                ' CurrPendingAmt 80 and PendAmt 120.
+                ' reaches. When nothing was saved for this account, dsout1 has no ApprRec and
+                ' nothing is carried. When a pair agrees on branch, product, account and operation
+                ' type, the amount keyed earlier is carried into the new row. It is used up against
+                ' the previous pending amount first and the current pending amount second.
+                ' Example: OptnAmt 60, PrevPendingAmt 100 and CurrPendingAmt 80 give
+                ' PrevPendingAmt 40, CurrPendingAmt 80 and PendAmt 120.
                 For i = 0 To dsODamt.Tables("ApprRec").Rows.Count - 1
-                    If (dsODamt.Tables("ApprRec").Rows(i)("BrID") = dsout1.Tables("ApprRec").Rows(i)("BrID")) And (dsODamt.Tables("ApprRec").Rows(i)("PrdID") = dsout1.Tables("ApprRec").Rows(i)("PrdID")) And (dsODamt.Tables("ApprRec").Rows(i)("AcctID") = dsout1.Tables("ApprRec").Rows(i)("AcctID")) And (dsODamt.Tables("ApprRec").Rows(i)("OptnTypeID") = dsout1.Tables("ApprRec").Rows(i)("OptnTypeID")) Then
+                    If dsout1.Tables.Contains("ApprRec") AndAlso ((dsODamt.Tables("ApprRec").Rows(i)("BrID") = dsout1.Tables("ApprRec").Rows(i)("BrID")) And (dsODamt.Tables("ApprRec").Rows(i)("PrdID") = dsout1.Tables("ApprRec").Rows(i)("PrdID")) And (dsODamt.Tables("ApprRec").Rows(i)("AcctID") = dsout1.Tables("ApprRec").Rows(i)("AcctID")) And (dsODamt.Tables("ApprRec").Rows(i)("OptnTypeID") = dsout1.Tables("ApprRec").Rows(i)("OptnTypeID"))) Then
                         douActApp = Math.Round(CDbl(dsout1.Tables("ApprRec").Rows(i)("OptnAmt")), 2)
                         dsODamt.Tables("ApprRec").Rows(i)("OptnAmt") = Math.Round(CDbl(dsout1.Tables("ApprRec").Rows(i)("OptnAmt")), 2)
                         ' If the carried amount is larger than the previous pending amount, that
@@ -1955,7 +1970,10 @@ Public Class OM_ARCDecreeDetails
                 End If
             Else
                 dsODamttxn = objTdll.FnXMLToDS(strActApp)
-                dvods = New DataView(dsODamttxn.Tables(0))
+                ' Nothing was saved, so the parsed apportionment has no table to view.
+                If dsODamttxn.Tables.Count <> 0 Then
+                    dvods = New DataView(dsODamttxn.Tables(0))
+                End If
                 If dsODamt.Tables.Count <> 0 Then
                     If dsODamt.Tables(0).Rows.Count <> 0 Then
                         If dsODamt.Tables(0).Columns.Count <> 1 Then
@@ -1963,7 +1981,7 @@ Public Class OM_ARCDecreeDetails
                                 Fn_SAM_sFrameChrgs_chl(struniqueid, dsLon, "BCSH", dsODamt)
                             End If
                             For i = 0 To dsODamt.Tables("ApprRec").Rows.Count - 1
-                                If (dsODamt.Tables("ApprRec").Rows(i)("BrID") = dsout1.Tables("ApprRec").Rows(i)("BrID")) And (dsODamt.Tables("ApprRec").Rows(i)("PrdID") = dsout1.Tables("ApprRec").Rows(i)("PrdID")) And (dsODamt.Tables("ApprRec").Rows(i)("AcctID") = dsout1.Tables("ApprRec").Rows(i)("AcctID")) And (dsODamt.Tables("ApprRec").Rows(i)("OptnTypeID") = dsout1.Tables("ApprRec").Rows(i)("OptnTypeID")) Then
+                                If dsout1.Tables.Contains("ApprRec") AndAlso ((dsODamt.Tables("ApprRec").Rows(i)("BrID") = dsout1.Tables("ApprRec").Rows(i)("BrID")) And (dsODamt.Tables("ApprRec").Rows(i)("PrdID") = dsout1.Tables("ApprRec").Rows(i)("PrdID")) And (dsODamt.Tables("ApprRec").Rows(i)("AcctID") = dsout1.Tables("ApprRec").Rows(i)("AcctID")) And (dsODamt.Tables("ApprRec").Rows(i)("OptnTypeID") = dsout1.Tables("ApprRec").Rows(i)("OptnTypeID"))) Then
                                     douActApp = Math.Round(CDbl(dsout1.Tables("ApprRec").Rows(i)("OptnAmt")), 2)
                                     dsODamt.Tables("ApprRec").Rows(i)("OptnAmt") = Math.Round(CDbl(dsout1.Tables("ApprRec").Rows(i)("OptnAmt")), 2)
                                     If douActApp <= Math.Round(CDbl(dsODamt.Tables("ApprRec").Rows(i)("PrevPendingAmt")), 2) Then

@@ -126,6 +126,10 @@ Public Class ARCDecreeDetailsTests
         Assert.Equal(New Object() {"-1", "EP/2", "Main branch"}, {StrRet(0), FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("EPNo"), FnDS(StrRet(1)).Tables("SAM_tBrMst").Rows(0)("BrName")})
         StrRet = FnRun("FnFetchFrmDB", "H", "R121")
         Assert.Equal({"1", "V002"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
+        StrRet = New OM_ARCDecreeDetails().FnFetchFrmDB(FnReqFor("H", "R120").Replace("<PrdID>HL</PrdID>", "<PrdID>XX</PrdID>"), False)
+        Assert.Equal(New Object() {"0", "V002", "R120"}, {StrRet(0), FnCodes(StrRet(1)).Single(), FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("AcctID")})
+        StrRet = FnRun("FnFetchFrmDB", "H", "R120", APPROVAL, "999999")
+        Assert.Equal(New Object() {"1", "V017", "R120"}, {StrRet(0), FnCodes(StrRet(1)).Single(), FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("AcctID")})
     End Sub
 
     <Fact>
@@ -145,16 +149,36 @@ Public Class ARCDecreeDetailsTests
     End Sub
 
     <Fact>
+    Public Sub SaveNew_refuses_bad_dates_and_rolls_back_a_failed_step()
+        FnSeedDecree("R132")
+        FnSeedDecree("R133", False)
+        Dim StrRet() As String = New OM_ARCDecreeDetails().FnSetToDB(FnReqFor("NC", "R132").Replace("<DecreeDt>2026-11-01</DecreeDt>", "<DecreeDt>2026-12-20</DecreeDt>"), False)
+        Assert.Equal({"1", "V005"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
+        Assert.Equal({"", ""}, {CStr(FnRecord("R132")("DecreeDt")), String.Concat(FnMarks("R132"))})
+        Assert.ThrowsAny(Of Exception)(Function() New OM_ARCDecreeDetails().FnSetToDB(FnReqFor("NC", "R132").Replace("<DecreeDt>2026-11-01</DecreeDt>", "<DecreeDt></DecreeDt>"), False))
+        FnNeedApproval("ARD02")
+        FnRun("FnSetToDB", "NF", "R133", APPROVAL)
+        Dim strPKID As String = FnDraftID("ARD02", "001|HL|R133")
+        StrRet = FnRun("FnSetToDB", "GC", "R133", APPROVAL, strPKID)
+        Assert.Equal("0", StrRet(0))
+        Assert.Null(FnPending("ARD02", "R133"))
+        Assert.Equal(strPKID, FnDraftID("ARD02", "001|HL|R133"))
+    End Sub
+
+    <Fact>
     Public Sub SaveModify_keeps_the_EP_date_rules()
         FnSeedDecree("R140")
         Dim StrRet() As String = FnRun("FnSetToDB", "MC", "R140", , , ";EPNo=EP/5")
         Assert.Equal({"0", "V305"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
         StrRet = FnRun("FnSetToDB", "MC", "R140", , , ";EPNo=EP/5;EPDt=2026-10-20")
-        Assert.Equal({"V005"}, FnCodes(StrRet(1)))
+        Assert.Equal({"1", "V005"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
         Assert.Equal("", CStr(FnRecord("R140")("EPNo")))
         StrRet = FnRun("FnSetToDB", "MC", "R140", , , ";EPNo=EP/5;EPDt=2026-11-20")
         Assert.Equal({"P001"}, FnCodes(StrRet(1)))
         Assert.Equal(New Object() {"EP/5", "2026-11-20"}, {FnRecord("R140")("EPNo"), FnRecord("R140")("EPDt")})
+        FnSeedDecree("R141", False)
+        StrRet = FnRun("FnSetToDB", "MC", "R141")
+        Assert.Equal({"0"}, {StrRet(0)}.Concat(FnCodes(StrRet(1))).ToArray())
     End Sub
 
     <Fact>
@@ -163,7 +187,7 @@ Public Class ARCDecreeDetailsTests
         FnNeedApproval("ARD02")
         FnRun("FnSetToDB", "NC", "R150", APPROVAL, , ";EPNo=EP/6;EPDt=2026-11-20")
         Dim StrRet() As String = FnRun("FnSetToDB", "A", "R150", APPROVAL)
-        Assert.Equal({"V040"}, FnCodes(StrRet(1)))
+        Assert.Equal({"0", "V040"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
         StrRet = FnRun("FnSetToDB", "A", "R150", APPROVAL & ";evUsrId=CHECKER")
         Assert.Equal({"P003"}, FnCodes(StrRet(1)))
         StrRet = FnRun("FnSetToDB", "MC", "R150", APPROVAL, , ";EPNo=EP/66;EPDt=2026-11-20")
@@ -178,6 +202,8 @@ Public Class ARCDecreeDetailsTests
         Assert.Equal("EP/66", CStr(FnRecord("R150")("EPNo")))
         Assert.Null(FnPending("ARD02", "R150"))
         Assert.Equal({"NY0", "YN1", "YY0", "YN1", "YY0", "NY0"}, FnMarks("R150"))
+        StrRet = FnRun("FnSetToDB", "R", "R150", APPROVAL & ";evUsrId=CHECKER")
+        Assert.Equal({"0", "E001"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
     End Sub
 
     <Fact>
@@ -205,11 +231,19 @@ Public Class ARCDecreeDetailsTests
     End Sub
 
     ' A screen event of a loan screen: ledger header, control fields, tasks and instalment terms.
+    Private Shared Function FnEventReq(ByVal strScrID As String, ByVal strOprID As String, ByVal strAcctID As String, Optional ByVal strControl As String = "") As String
+        Return FnReq("evScrId=" & strScrID, "LON_tInstLdgrHdr:OprID=" & strOprID & ";BrID=001;PrdID=HL;AcctID=" & strAcctID & ";InsGrpID=1;ValueDt=2026-12-16",
+            "TBLCONTROL:TxnSrc=;BOXML=;CHKForIDH=N;PendingApp=;ActualApp=;HdrCnt=0;GetGridRowsCnt=0;TskGrpPurp=;CusID=;IsRepayDt=;RepayAmt=100;" & strControl,
+            "TBLCONTROLDEF:HDU_PK_ID=", TASK, "LON_tInstEnt:LnAmt=;ExpiryDt=;DmdStarted=Y")
+    End Function
+
     Private Shared Function FnEvent(ByVal strScrID As String, ByVal strOprID As String, ByVal strAcctID As String, ByVal strCtrl As String, Optional ByVal strXml As String = Nothing) As String()
-        strXml = If(strXml, FnReq("evScrId=" & strScrID, "LON_tInstLdgrHdr:OprID=" & strOprID & ";BrID=001;PrdID=HL;AcctID=" & strAcctID & ";InsGrpID=1;ValueDt=2026-12-16",
-            "TBLCONTROL:TxnSrc=;BOXML=;CHKForIDH=N;PendingApp=;ActualApp=;HdrCnt=0;GetGridRowsCnt=0;TskGrpPurp=;CusID=;IsRepayDt=;RepayAmt=100",
-            "TBLCONTROLDEF:HDU_PK_ID=", TASK, "LON_tInstEnt:LnAmt=;ExpiryDt=;DmdStarted=Y"))
-        Return New OM_ARCDecreeDetails().FnCallFrmUIEvent(strXml, strCtrl, "TextChanged")
+        Return New OM_ARCDecreeDetails().FnCallFrmUIEvent(If(strXml, FnEventReq(strScrID, strOprID, strAcctID)), strCtrl, "TextChanged")
+    End Function
+
+    ' The rows of an apportionment or BOXML, each as its attributes strCols joined by "|".
+    Private Shared Function FnRows(ByVal strXml As String, ByVal ParamArray strCols() As String) As String()
+        Return FnDS("<SCRMSG>" & strXml & "</SCRMSG>").Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", strCols.Select(Function(c) CStr(r(c))))).ToArray()
     End Function
 
     <Fact>
@@ -222,6 +256,9 @@ Public Class ARCDecreeDetailsTests
         Dim dtApp As DataTable = FnDS("<SCRMSG>" & CStr(dr("ActualApp")) & "</SCRMSG>").Tables("ApprRec")
         Assert.Equal({"PRN|100.00|80.00", "INT|30.00|20.00"}, dtApp.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("OptnTypeID")) & "|" & CStr(r("PrevPendingAmt")) & "|" & CStr(r("CurrPendingAmt"))).ToArray())
         Assert.Equal("M", CStr(dr("TxnSrc")))
+        Dim strBO As String = "BOXML=<NewDataSet><Row BrID=""001"" AcctID=""ZZ"" Purpose=""Auto"" /><Row BrID=""001"" AcctID=""R180"" Purpose=""Auto"" /></NewDataSet>"
+        StrRet = FnEvent("LS90", "OP1COL", "R180", "TXTAcctID", FnEventReq("LS90", "OP1COL", "R180", strBO))
+        Assert.Equal({"R180"}, FnRows(CStr(FnDS(StrRet(1)).Tables("TBLCONTROL").Rows(0)("BOXML")), "AcctID"))
     End Sub
 
     <Fact>
@@ -232,6 +269,9 @@ Public Class ARCDecreeDetailsTests
         Assert.Equal({"0", "V301", "V303"}, {StrRet(0)}.Concat(FnCodes(StrRet(1))).ToArray())
         Assert.Contains("R190", StrRet(1))
         Assert.Equal("Y", CStr(FnDS(StrRet(1)).Tables("TBLOMTASK").Rows(0)("CLEARCTL")))
+        Dim strXml As String = FnEventReq("LS90", "OPNONE", "R190")
+        Assert.ThrowsAny(Of Exception)(Function() FnEvent("LS90", "OPNONE", "R190", "TXTAcctID", strXml))
+        Assert.False(New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("ARC01MAKER" & FnEv(strXml, "evDateTime")))
     End Sub
 
     <Fact>
@@ -259,6 +299,19 @@ Public Class ARCDecreeDetailsTests
         strXml = strXml.Substring(0, intAt) & "OptnAmt=""60""" & strXml.Substring(intAt + 11)
         Dim dtApp As DataTable = FnDS("<SCRMSG>" & CStr(FnDS(FnEvent("LS90", "OP1COL", "R210", "TTNRepayAmt", strXml)(1)).Tables("TBLCONTROL").Rows(0)("ActualApp")) & "</SCRMSG>").Tables("ApprRec")
         Assert.Equal({"PRN|40|80|120", "INT|30|20|50"}, dtApp.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("OptnTypeID")) & "|" & CStr(r("PrevPendingAmt")) & "|" & CStr(r("CurrPendingAmt")) & "|" & CStr(r("PendAmt"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub RepayEvent_apportions_beside_other_accounts_or_with_nothing_saved()
+        FnSeedDecree("R211")
+        Dim strOther As String = "<ApprRec BrID=""001"" PrdID=""HL"" AcctID=""ZZ"" OptnTypeID=""PRN"" PrevPendingAmt=""5"" CurrPendingAmt=""0"" PendAmt=""5"" OptnAmt=""0"" />"
+        Dim strOwn As String = "<ApprRec BrID=""001"" PrdID=""HL"" AcctID=""R211"" OptnTypeID=""PRN"" PrevPendingAmt=""100"" CurrPendingAmt=""80"" PendAmt=""180"" OptnAmt=""60"" />"
+        For Each kv In {New With {.Saved = "", .Expect = {"R211|PRN|100.00|180|100", "R211|INT|30.00|50|0"}},
+                        New With {.Saved = "<Apprptn>" & strOther & "</Apprptn>", .Expect = {"ZZ|PRN|5|5|0", "R211|PRN|100.00|180|100", "R211|INT|30.00|50|0"}},
+                        New With {.Saved = "<Apprptn>" & strOwn & strOther & "</Apprptn>", .Expect = {"ZZ|PRN|5|5|0", "R211|PRN|40|120|60", "R211|INT|30.00|50|0"}}}
+            Dim StrRet() As String = FnEvent("LS90", "OP1COL", "R211", "TTNRepayAmt", FnEventReq("LS90", "OP1COL", "R211", "ActualApp=" & kv.Saved))
+            Assert.Equal(kv.Expect, FnRows(CStr(FnDS(StrRet(1)).Tables("TBLCONTROL").Rows(0)("ActualApp")), "AcctID", "OptnTypeID", "PrevPendingAmt", "PendAmt", "OptnAmt"))
+        Next
     End Sub
 
     <Fact>

@@ -316,9 +316,6 @@ Public Class OM_OTSDetail
                     strerrmsg = StrLclRet(1)
                     Call objTHEMEPROCBSGEN.FnChngEntColValues(ColnEntVar, "evTASKNAME", "LowLevel")
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                    ' The code is forced to -1 after either outcome, so the caller learns of a
-                    ' failure only from the message inside the XML.
-                    StrLclRet(0) = "-1"
                     Return StrLclRet
 
                 End If
@@ -445,8 +442,7 @@ Public Class OM_OTSDetail
                 ElseIf StrLclRet(0) = "5" Then
                     strMsgID = "P008"
                 End If
-                ' This message text is always read for en-US, not for strlang.
-                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "Process", objTDll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+                strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, strMsgID, "Process", objTDll.FNReadResource(strMsgID, strlang, "MSG"), "")
                 If StrLclRet(0) = "-1" Then
                     objtxn.FuncCommitTransaction(struniqueid)
                 Else
@@ -907,11 +903,12 @@ Public Class OM_OTSDetail
                         Return StrRet
                     End If
                 ElseIf StrLclRet(0) = "6" Then
-                    ' Code 6 only sets the P010 message.
+                    ' Code 6 returns the screen with the P010 message.
                     strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "P010", "PROCESS", objTDll.FNReadResource("P010", strlang, "MSG"), "")
                     StrLclRet(1) = strerrmsg
                     Call objTHEMEPROCBSGEN.FnChngEntColValues(ColnEntVar, "evTASKNAME", "LowLevel")
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
+                    Return StrLclRet
                 ElseIf StrLclRet(0) <> "0" Then
 
                     ' Any code other than 0 and 6 leads here. The first cell holds the pending

@@ -114,11 +114,11 @@ Partial Public Class OM_ARCFiling
         Try
             objXMLMsg.FuncGetXMLString(strXmlMsg, ColnEntVar, dsRtn, StrErrMsg, _ScrXmlSchema)
             strOPRTN = objBSyGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
+            ConStr = objBConfg.GetCnStr
             objDATxn.FuncCreateConnection(strUnqID, ConStr)
 
             objXMLMsg.FuncGetXMLString(strXmlMsg, HeaderCol, ds, StrErrMsg, _ScrXmlSchema)
             strPKID = CStr(ds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID"))
-            ConStr = objBConfg.GetCnStr
 
             StrMnuId = objBSyGen.FnRtnEntColValue(HeaderCol, "evMnuId")
             StrCtdBy = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrId")
@@ -274,14 +274,14 @@ Partial Public Class OM_ARCFiling
                         StrErrMsg = DDLStr(1)
                         DDLStr(0) = "0"
                         DDLStr(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
-
+                        Return DDLStr
                     End If
                     DDLStr = ObjBL.FnChk_BrdPrdAcct(strUniqueId, strBrdID, strPrdID, strPrdID, StrErrMsg, StrLang, 2)
                     If DDLStr(0) = "0" Then
                         StrErrMsg = DDLStr(1)
                         DDLStr(0) = "0"
                         DDLStr(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
-
+                        Return DDLStr
                     End If
 
                     DDLStr = ObjBL.FnChk_BrdPrdAcct(strUniqueId, strBrdID, strPrdID, strHdID, StrErrMsg, StrLang, 3)
@@ -289,7 +289,7 @@ Partial Public Class OM_ARCFiling
                         StrErrMsg = DDLStr(1)
                         DDLStr(0) = "0"
                         DDLStr(1) = objXMLMsg.FuncSetXMLString(HeaderCol, ds, StrErrMsg)
-
+                        Return DDLStr
                     End If
 
                     DDLStr = ObjBL.FnChkARCAcctID(strUniqueId, strBrdID, strPrdID, strHdID, StrErrMsg, StrLang, strOPRTN)
@@ -356,6 +356,7 @@ Partial Public Class OM_ARCFiling
             Throw
         Finally
             ObjDB.FuncCloseConnection(strUniqueId)
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
 
     End Function
@@ -479,7 +480,7 @@ Partial Public Class OM_ARCFiling
                         Return ReturnString
                     End If
 
-                    ReturnString = ObjBL.FnChkARCAcctID(UniqueId, strBrdID, strPrdID, strHdID, StrErrMsg, StrLang, strOPRTN)
+                    ReturnString = ObjBL.FnChkARCAcctID(UniqueId, strBrdID, strPrdID, strHdID, StrErrMsg, StrLang, Operation)
                     If ReturnString(0) = "-1" Then
                         StrErrMsg = ReturnString(1)
                         ReturnString(0) = "0"
@@ -498,7 +499,7 @@ Partial Public Class OM_ARCFiling
 
                     FnInsert()
                     ReturnString(0) = "-1"
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang), "")
+                    If ErrorFlag = 0 Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang), "")
                 Case "MC"
 
                     ReturnString = ObjBL.FnChk_BrdPrdAcct(UniqueId, strBrdID, strPrdID, strBrdID, StrErrMsg, StrLang, 1)
@@ -524,7 +525,7 @@ Partial Public Class OM_ARCFiling
                         Return ReturnString
                     End If
 
-                    ReturnString = ObjBL.FnChkARCAcctID(UniqueId, strBrdID, strPrdID, strHdID, StrErrMsg, StrLang, strOPRTN)
+                    ReturnString = ObjBL.FnChkARCAcctID(UniqueId, strBrdID, strPrdID, strHdID, StrErrMsg, StrLang, Operation)
                     If ReturnString(0) = "0" Then
                         StrErrMsg = ReturnString(1)
                         ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
@@ -561,7 +562,7 @@ Partial Public Class OM_ARCFiling
                         Return ReturnString
                     End If
 
-                    ReturnString = ObjBL.FnChkARCAcctID(UniqueId, strBrdID, strPrdID, strHdID, StrErrMsg, StrLang, strOPRTN)
+                    ReturnString = ObjBL.FnChkARCAcctID(UniqueId, strBrdID, strPrdID, strHdID, StrErrMsg, StrLang, Operation)
                     If ReturnString(0) = "-1" Then
                         StrErrMsg = ReturnString(1)
                         ReturnString(0) = "0"
@@ -572,7 +573,7 @@ Partial Public Class OM_ARCFiling
                     'Changes Ends
                     FnDraftConfirm()
                     ReturnString(0) = "-1"
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang), "")
+                    If ErrorFlag = 0 Then StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", StrLang), "")
 
                 Case "NF"
                     FnInsertDraft()
@@ -589,14 +590,17 @@ Partial Public Class OM_ARCFiling
                 ObjDB.FuncCommitTransaction(UniqueId)
             Else
                 ObjDB.FuncRollbackTransaction(UniqueId)
+                ReturnString(0) = "0"
             End If
             ReturnString(1) = objXMLMsg.FuncSetXMLString(HeaderCol, Detailds, StrErrMsg)
             Return ReturnString
 
         Catch Ex As Exception
             ObjDB.FuncRollbackTransaction(UniqueId)
+            Throw
         Finally
             ObjDB.FuncCloseConnection(UniqueId)
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
 
@@ -633,7 +637,8 @@ Partial Public Class OM_ARCFiling
         Catch Exp As Exception
             Throw
 
-
+        Finally
+            objDATxn.FuncCloseConnection(strUnqID)
         End Try
 
     End Function
@@ -676,8 +681,8 @@ Partial Public Class OM_ARCFiling
 
     Public Function FnAppenMsgSet(ByRef StrXML As String, ByVal StrBtnType As String, ByVal StrDefFocus As String, ByVal StrDefEvent As String)
         Try
-            StrXML = Replace(StrXML, "</ERRMSG>", "")
             If StrBtnType <> "" Then
+                StrXML = Replace(StrXML, "</ERRMSG>", "")
                 StrXML = StrXML & "<MSGBOXSET><BTNTYPE>" & StrBtnType & "</BTNTYPE><DEFFOCUS>" & StrDefFocus & "</DEFFOCUS><DEFEVENT>" & StrDefEvent & "</DEFEVENT></MSGBOXSET></ERRMSG>"
             End If
         Catch exp As Exception
@@ -919,9 +924,9 @@ Partial Public Class OM_ARCFiling
 
 
             If _ParentMnuId <> "" Then
-                UnAuthDs = objAuth.FnFetchFrmUnAuth(UniqueId, StrMnuId, StrRCReconID, StrBrId)
+                UnAuthDs = objAuth.FnFetchFrmUnAuth(UniqueId, _ParentMnuId, StrRCReconID, StrBrId)
                 If UnAuthDs(0) = "0" Then
-                    UnAuthDs = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, StrRCReconID, StrBrId, "", StrCtdBy, StrCtdDt, XMLString)
+                    UnAuthDs = objAuth.FnInsertUnAuth(UniqueId, _ParentMnuId, StrRCReconID, StrBrId, "", StrCtdBy, StrCtdDt, _ParentXML)
                     If UnAuthDs(0) = "-1" Then
                         UnAuthDs = objAuth.FnInsertUnAuth(UniqueId, StrMnuId, StrRCReconID, StrBrId, "", StrCtdBy, StrCtdDt, XMLString)
                         If UnAuthDs(0) <> "-1" Then

@@ -46,7 +46,7 @@ Public Class ARCFilingTests
         Call New OM_ARCFiling().FnAppenMsgSet(strWith, "YESNO", "BTNYes", "Confirm")
         Call New OM_ARCFiling().FnAppenMsgSet(strWithout, "", "BTNYes", "Confirm")
         Assert.Equal("<ERRMSG><MSG/><MSGBOXSET><BTNTYPE>YESNO</BTNTYPE><DEFFOCUS>BTNYes</DEFFOCUS><DEFEVENT>Confirm</DEFEVENT></MSGBOXSET></ERRMSG>", strWith)
-        Assert.Equal("<ERRMSG><MSG/>", strWithout)
+        Assert.Equal("<ERRMSG><MSG/></ERRMSG>", strWithout)
     End Sub
 
     <Fact>
@@ -97,6 +97,15 @@ Public Class ARCFilingTests
         StrRet = FnRun("FnSetToDB", "NC", "F111")
         Assert.Equal({"P031"}, FnCodes(StrRet(1)))
         Assert.Null(FnRecord("F111"))
+        FnSeedAcct("F112")
+        Assert.ThrowsAny(Of Exception)(Function() New OM_ARCFiling().FnSetToDB(FnReqFor("NC", "F112", , , FnFile("F112", ";ARCAmount=abc")), False))
+        Assert.Null(FnRecord("F112"))
+        FnNeedApproval("ARC02")
+        FnNeedApproval("ARC09")
+        Dim objScreen As New OM_ARCFiling With {.ParentMnuId = "ARC09", .ParentXML = "<parent/>"}
+        objScreen.FnSetToDB(FnReqFor("NC", "F112", , APPROVAL), False)
+        Assert.Equal("<parent/>", CStr(FnPending("ARC09", "F112")("XmlStr")))
+        Assert.Contains("F112", CStr(FnPending("ARC02", "F112")("XmlStr")))
     End Sub
 
     <Fact>
@@ -108,6 +117,8 @@ Public Class ARCFilingTests
         Assert.Equal("live", CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks")))
         StrRet = FnRun("FnFetchFrmDB", "V", "F120", APPROVAL)
         Assert.Equal({"-1", "live"}, {StrRet(0), CStr(FnDS(StrRet(1)).Tables("ARC_tFileDetl").Rows(0)("Remarks"))})
+        StrRet = New OM_ARCFiling().FnFetchFrmDB(FnReqFor("V", "F120").Replace("<BrID>001</BrID>", "<BrID>999</BrID>"), False)
+        Assert.Equal({"0", "V002"}, {StrRet(0), FnCodes(StrRet(1)).Single()})
         FnNeedApproval("ARC02")
         FnRun("FnSetToDB", "MC", "F120", APPROVAL, "changed")
         StrRet = FnRun("FnFetchFrmDB", "M", "F120", APPROVAL)

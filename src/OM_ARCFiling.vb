@@ -577,10 +577,10 @@ Partial Public Class OM_ARCFiling
 
                 Case "NF"
                     FnInsertDraft()
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", StrLang), "")
                 Case "GF"
                     FnUpdateDraft()
-                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US"), "")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", StrLang), "")
                 Case "R"
                     FnReject()
                 Case "A"
@@ -1044,7 +1044,7 @@ Partial Public Class OM_ARCFiling
             StrMsgId = "E001"
         End If
 
-        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US"), "")
+        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, StrLang), "")
 
     End Function
 
@@ -1080,7 +1080,7 @@ Partial Public Class OM_ARCFiling
                 StrMsgId = "P007"
             End If
 
-            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, "en-US"), "")
+            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgId, "PROCESS", objthedll.FNReadResource(StrMsgId, StrLang), "")
 
         Catch exp As Exception
             Throw

@@ -253,8 +253,7 @@ Public Class ARCDecreeDetailsTests
         Dim dr As DataRow = FnDS(StrRet(1)).Tables("TBLCONTROL").Rows(0)
         Assert.Equal("-1", StrRet(0))
         Assert.Equal("CR180", CStr(dr("CusID")))
-        Dim dtApp As DataTable = FnDS("<SCRMSG>" & CStr(dr("ActualApp")) & "</SCRMSG>").Tables("ApprRec")
-        Assert.Equal({"PRN|100.00|80.00", "INT|30.00|20.00"}, dtApp.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("OptnTypeID")) & "|" & CStr(r("PrevPendingAmt")) & "|" & CStr(r("CurrPendingAmt"))).ToArray())
+        Assert.Equal({"PRN|100.00|80.00", "INT|30.00|20.00"}, FnRows(CStr(dr("ActualApp")), "OptnTypeID", "PrevPendingAmt", "CurrPendingAmt"))
         Assert.Equal("M", CStr(dr("TxnSrc")))
         Dim strBO As String = "BOXML=<NewDataSet><Row BrID=""001"" AcctID=""ZZ"" Purpose=""Auto"" /><Row BrID=""001"" AcctID=""R180"" Purpose=""Auto"" /></NewDataSet>"
         StrRet = FnEvent("LS90", "OP1COL", "R180", "TXTAcctID", FnEventReq("LS90", "OP1COL", "R180", strBO))
@@ -282,13 +281,13 @@ Public Class ARCDecreeDetailsTests
         Assert.Equal("2030-03-31", CStr(ds.Tables("LON_tInstEnt").Rows(0)("ExpiryDt")))
         ds = FnDS(FnEvent("LS25", "OP3CLS", "R200", "TXTAcctID")(1))
         Assert.Equal(New Object() {"1", "TTNRepayAmt", "Y"}, {ds.Tables("TBLCONTROL").Rows(0)("TskGrpPurp"), ds.Tables("TBLOMTASK").Rows(1)("CTLID"), ds.Tables("TBLOMTASK").Rows(1)("ROWHIDE")})
-        Assert.Contains("INT|70.00", FnDS("<SCRMSG>" & CStr(ds.Tables("TBLCONTROL").Rows(0)("ActualApp")) & "</SCRMSG>").Tables("ApprRec").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("OptnTypeID")) & "|" & CStr(r("PendAmt"))).ToArray())
+        Assert.Contains("INT|70.00", FnRows(CStr(ds.Tables("TBLCONTROL").Rows(0)("ActualApp")), "OptnTypeID", "PendAmt"))
         Dim StrRet() As String = FnEvent("LS42", "OP1COL", "R200", "TXTAcctID")
         ds = FnDS(StrRet(1))
         Assert.Equal(New Object() {"N", "500000.00"}, {ds.Tables("TBLCONTROL").Rows(0)("IsRepayDt"), ds.Tables("LON_tInstEnt").Rows(0)("LnAmt")})
         Assert.Equal("TskDmdStrt|TskDmdStrtMnth|TskEditKeyFlds", FnEv(StrRet(1), "evTaskName"))
         ds = FnDS(FnEvent("LS85", "OP1COL", "R200", "TXTAcctID")(1))
-        Assert.Equal({"PRN", "INT", "CHG"}, FnDS("<SCRMSG>" & CStr(ds.Tables("TBLCONTROL").Rows(0)("ActualApp")) & "</SCRMSG>").Tables("ApprRec").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("OptnTypeID"))).ToArray())
+        Assert.Equal({"PRN", "INT", "CHG"}, FnRows(CStr(ds.Tables("TBLCONTROL").Rows(0)("ActualApp")), "OptnTypeID"))
     End Sub
 
     <Fact>
@@ -297,8 +296,8 @@ Public Class ARCDecreeDetailsTests
         Dim strXml As String = FnEvent("LS90", "OP1COL", "R210", "TXTAcctID")(1)
         Dim intAt As Integer = strXml.IndexOf("OptnAmt=""0""")
         strXml = strXml.Substring(0, intAt) & "OptnAmt=""60""" & strXml.Substring(intAt + 11)
-        Dim dtApp As DataTable = FnDS("<SCRMSG>" & CStr(FnDS(FnEvent("LS90", "OP1COL", "R210", "TTNRepayAmt", strXml)(1)).Tables("TBLCONTROL").Rows(0)("ActualApp")) & "</SCRMSG>").Tables("ApprRec")
-        Assert.Equal({"PRN|40|80|120", "INT|30|20|50"}, dtApp.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("OptnTypeID")) & "|" & CStr(r("PrevPendingAmt")) & "|" & CStr(r("CurrPendingAmt")) & "|" & CStr(r("PendAmt"))).ToArray())
+        Dim strApp As String = CStr(FnDS(FnEvent("LS90", "OP1COL", "R210", "TTNRepayAmt", strXml)(1)).Tables("TBLCONTROL").Rows(0)("ActualApp"))
+        Assert.Equal({"PRN|40|80|120", "INT|30|20|50"}, FnRows(strApp, "OptnTypeID", "PrevPendingAmt", "CurrPendingAmt", "PendAmt"))
     End Sub
 
     <Fact>

@@ -107,9 +107,9 @@ Partial Public Class OM_ARCFiling
         Dim objlocDAL2, objlocDALTHEMEPROCBS As New THEMEPROCBS.DAL_THEMEPROCBS.clsTHEMEPROCBS
         Dim dsTrn As New DataSet
         Dim StrMnuId, StrCtdBy, StrCtdDt, StrBrId, strPKID As String
-        Dim PrnSpplyCol(3 - 1), ReturnString(3 - 1), DDLStr(3 - 1), LastDs(3 - 1), Head(3 - 1) As String
+        Dim PrnSpplyCol(2), ReturnString(2), DDLStr(2), LastDs(2), Head(2) As String
         Dim Smske As String
-        Dim StrOp(3 - 1), StrQeryR(3 - 1) As String
+        Dim StrOp(2), StrQeryR(2) As String
 
         Try
             objXMLMsg.FuncGetXMLString(strXmlMsg, ColnEntVar, dsRtn, StrErrMsg, _ScrXmlSchema)
@@ -364,7 +364,7 @@ Partial Public Class OM_ARCFiling
     Public Function FnDeleteFrmDB(ByVal strXmlMsg As String, ByVal blnAllowOverride As Boolean) As String()
         Dim ColnEntVar() As Collection
         Dim dsTemp As New DataSet
-        Dim ReturnString(3 - 1) As String
+        Dim ReturnString(2) As String
         Dim ObjDB As New TTDataAccess.FRW.TTDataAccess.DAComCon
         Dim ConStr, UniqueId, Smske As String
         Try

@@ -108,7 +108,7 @@ Partial Public Class OM_ARCFiling
         Dim dsTrn As New DataSet
         Dim StrMnuId, StrCtdBy, StrCtdDt, StrBrId, strPKID As String
         Dim PrnSpplyCol(2), ReturnString(2), DDLStr(2), LastDs(2), Head(2) As String
-        Dim Smske As String
+        Dim StrDtTime As String
         Dim StrOp(2), StrQeryR(2) As String
 
         Try
@@ -125,8 +125,8 @@ Partial Public Class OM_ARCFiling
             StrCtdDt = objBSyGen.FnRtnEntColValue(HeaderCol, "evLogDt")
             StrBrId = objBSyGen.FnRtnEntColValue(HeaderCol, "evBrId")
             StrScrId = objBSyGen.FnRtnEntColValue(HeaderCol, "evScrId")
-            Smske = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
-            strUniqueId = StrMnuId & StrCtdBy & Smske
+            StrDtTime = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
+            strUniqueId = StrMnuId & StrCtdBy & StrDtTime
             StrLang = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrBrwLang")
 
             ObjDB.FuncCreateConnection(strUniqueId, ConStr)
@@ -366,7 +366,7 @@ Partial Public Class OM_ARCFiling
         Dim dsTemp As New DataSet
         Dim ReturnString(2) As String
         Dim ObjDB As New TTDataAccess.FRW.TTDataAccess.DAComCon
-        Dim ConStr, UniqueId, Smske As String
+        Dim ConStr, UniqueId, StrDtTime As String
         Try
             Dim strBrdID, strHdID, strPrdID, strLinkTable, Action As String
             Dim StrMnuId, StrCtdBy, StrCtdDt, StrBrId As String
@@ -377,9 +377,9 @@ Partial Public Class OM_ARCFiling
             StrCtdBy = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
             StrCtdDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evLogDt")
             StrBrId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId")
-            Smske = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+            StrDtTime = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
             StrScrId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evScrId")
-            UniqueId = StrMnuId & StrCtdBy & Smske
+            UniqueId = StrMnuId & StrCtdBy & StrDtTime
             StrLang = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
             strBrdID = ds.Tables(0).Rows(0).Item(1)
             strPrdID = ds.Tables(0).Rows(0).Item(3)
@@ -418,12 +418,12 @@ Partial Public Class OM_ARCFiling
 
     Public Function FnSetToDB(ByVal strXmlMsg As String, ByVal blnAllowOverride As Boolean) As String()
         Dim dtTrn As New DataSet
-        Dim CrID, Head, TrnTbl, LnkTbl, StrCUCode, Smske As String
+        Dim CrID, Head, TrnTbl, LnkTbl, StrCUCode, StrDtTime As String
         Dim ColnEntVar() As Collection
         Try
 
             StrRet(0) = "-1"
-            Smske = "-1"
+            StrDtTime = "-1"
             ErrorFlag = 0
 
 
@@ -433,7 +433,7 @@ Partial Public Class OM_ARCFiling
             StrCtdBy = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrId")
             StrCtdDt = objBSyGen.FnRtnEntColValue(HeaderCol, "evLogDt")
             StrBrId = objBSyGen.FnRtnEntColValue(HeaderCol, "evBrId")
-            Smske = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
+            StrDtTime = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
             Operation = objBSyGen.FnRtnEntColValue(HeaderCol, "evOprtnTag")
             StrLang = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrBrwLang")
             Dim strBrdID, strHdID, strPrdID, strLinkTable, StrRCReconID As String
@@ -445,7 +445,7 @@ Partial Public Class OM_ARCFiling
             'Parent menu parameter checking for handling modified save..
             strPKID = CStr(Detailds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID"))
 
-            UniqueId = StrScrId & StrCtdBy & Smske
+            UniqueId = StrScrId & StrCtdBy & StrDtTime
             ConStr = objBConfg.GetCnStr
 
             ObjDB.FuncCreateConnection(UniqueId, ConStr)
@@ -621,12 +621,12 @@ Partial Public Class OM_ARCFiling
             objDATxn.FuncCreateConnection(strUnqID, strConStr)
 
 
-            Dim StrMnuId, StrCtdBy, Smske, UniqueId As String
+            Dim StrMnuId, StrCtdBy, StrDtTime, UniqueId As String
 
             StrMnuId = objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId")
             StrCtdBy = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
-            Smske = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
-            UniqueId = StrMnuId & StrCtdBy & Smske
+            StrDtTime = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+            UniqueId = StrMnuId & StrCtdBy & StrDtTime
 
             StrRet(0) = "-1"
 
@@ -840,7 +840,7 @@ Partial Public Class OM_ARCFiling
         Dim UniqueId, objScrCUCode As String
 
         Try
-            Dim StrMnuId, StrCtdBy, StrCtdDt, Smske As String
+            Dim StrMnuId, StrCtdBy, StrCtdDt, StrDtTime As String
             Dim DDLStr(2) As String
             objXMLMsg.FuncGetXMLString(strXmlMsg, HeaderCol, ds, StrErrMsg, _ScrXmlSchema)
             strOPRTN = objBSyGen.FnRtnEntColValue(HeaderCol, "evOprtnTag")
@@ -849,8 +849,8 @@ Partial Public Class OM_ARCFiling
             StrCtdBy = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrId")
             StrCtdDt = objBSyGen.FnRtnEntColValue(HeaderCol, "evLogDt")
             StrBrId = objBSyGen.FnRtnEntColValue(HeaderCol, "evBrId")
-            Smske = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
-            UniqueId = StrMnuId & StrCtdBy & Smske
+            StrDtTime = objBSyGen.FnRtnEntColValue(HeaderCol, "evDateTime")
+            UniqueId = StrMnuId & StrCtdBy & StrDtTime
             StrLang = objBSyGen.FnRtnEntColValue(HeaderCol, "evUsrBrwLang")
             ObjDB.FuncCreateConnection(UniqueId, strConn)
             objDAL.ScrXmlCaption = ScrXmlCaption

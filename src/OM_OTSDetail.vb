@@ -582,7 +582,7 @@ Public Class OM_OTSDetail
             LoginTime = objTHEMEPROCBSGEN.FnRtnEntColValue(ColnEntVar, "evDateTime")
             struniqueid = strScreen & strCrtdBy & LoginTime
 
-            Dim strReversalBrId As String = ds.Tables("OTS_tAcctDetl").Rows(0)("BrID")
+            Dim strAcctBrID As String = ds.Tables("OTS_tAcctDetl").Rows(0)("BrID")
             strPrdID = ds.Tables("OTS_tAcctDetl").Rows(0)("PrdID")
             strAcctID = ds.Tables("OTS_tAcctDetl").Rows(0)("AcctID")
             ' DateCutoff from the request is passed to the fetch in mode N.
@@ -638,7 +638,7 @@ Public Class OM_OTSDetail
                                 Return StrLclRet
                             ElseIf StrLclRet(0) = "-1" Then
 
-                                StrLclRet = objdal.FuncFetchOTSDetail(struniqueid, strReversalBrId, strPrdID, strAcctID, strDateCutoff)
+                                StrLclRet = objdal.FuncFetchOTSDetail(struniqueid, strAcctBrID, strPrdID, strAcctID, strDateCutoff)
 
                                 If StrLclRet(0) = "-1" Then
                                     Dim newdss As New DataSet
@@ -681,7 +681,7 @@ Public Class OM_OTSDetail
                 StrLclRet = objuna.FnGETUnAuth(struniqueid, strPKID)
                 dss = objTDll.FnXMLToDS(StrLclRet(1), "")
                 dsnew = objTDll.FnXMLToDS(dss.Tables(0).Rows(0)(0), "")
-                ObjTHEMEPROCBS.FnReturnRecStatusEnt(struniqueid, strlang, strScreen, strScrMnVal, ColnEntVar, Mode, strReversalBrId, "N", "N")
+                ObjTHEMEPROCBS.FnReturnRecStatusEnt(struniqueid, strlang, strScreen, strScrMnVal, ColnEntVar, Mode, strAcctBrID, "N", "N")
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsnew, strerrmsg)
                 Return StrLclRet
 
@@ -710,7 +710,7 @@ Public Class OM_OTSDetail
 
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
-                StrLclRet = objdal.FnKeyFiledValdtion(struniqueid, strReversalBrId, strPrdID, strAcctID)
+                StrLclRet = objdal.FnKeyFiledValdtion(struniqueid, strAcctBrID, strPrdID, strAcctID)
                 If StrLclRet(0) = "0" Then
                     strerrmsg = StrLclRet(1)
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
@@ -734,7 +734,7 @@ Public Class OM_OTSDetail
                     ' message and returns 1.
                     strPKID = ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID")
                     Dim strHist() As String
-                    strHist = objdal.FnGetHist(struniqueid, strPKID, strReversalBrId, strPrdID, strAcctID)
+                    strHist = objdal.FnGetHist(struniqueid, strPKID, strAcctBrID, strPrdID, strAcctID)
                     If strHist(0) <> "1" Then
 
                         Dim dsxml As New DataSet
@@ -778,7 +778,7 @@ Public Class OM_OTSDetail
                 objBL.ScrXmlCaption = _ScrXmlCaption
 
                 ' For this call 0 means the record was found.
-                StrLclRet = objdal.FuncSel_sOTSDetail1(struniqueid, strReversalBrId, strPrdID, strAcctID)
+                StrLclRet = objdal.FuncSel_sOTSDetail1(struniqueid, strAcctBrID, strPrdID, strAcctID)
 
                 If StrLclRet(0) = "0" Then
                     Dim newdsxml As New DataSet
@@ -825,7 +825,7 @@ Public Class OM_OTSDetail
                 objBL.ScrXmlCaption = _ScrXmlCaption
 
                 '''Unauth Process
-                StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, strScreen, strScrMnVal, strReversalBrId)
+                StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, strScreen, strScrMnVal, strAcctBrID)
                 If StrLclRet(0) = "0" Then
                     ' Here a 0 from FnChkAcctIDExists lets the edit go ahead, while mode N
                     ' proceeds on -1 from the same check. It is given the raw request XML, not one
@@ -834,7 +834,7 @@ Public Class OM_OTSDetail
                     If StrLclRet(0) = "0" Then
 
 
-                        StrLclRet = objdal.FuncSel_sOTSDetail(struniqueid, strReversalBrId, strPrdID, strAcctID)
+                        StrLclRet = objdal.FuncSel_sOTSDetail(struniqueid, strAcctBrID, strPrdID, strAcctID)
 
                         Dim dsxml As New DataSet
                         Dim newdsxml As New DataSet
@@ -842,7 +842,7 @@ Public Class OM_OTSDetail
 
 
                         'Code to check whether a Edit Saved record is in a record-mod-status in Unauthorize. There by else record can be modified
-                        StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strScreen, strScrMnVal, strReversalBrId)
+                        StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strScreen, strScrMnVal, strAcctBrID)
                         ' A change pending in the unauthorised store stops the edit with V038.
                         If StrRet(0) <> "0" Then
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V038", "VALIDATION", objTDll.FNReadResource("V038", strlang, "MSG"), "")
@@ -880,17 +880,17 @@ Public Class OM_OTSDetail
                         dsxml.Tables.Remove("OTS_tAcctDetl")
                         dsxml.DataSetName = "NewDataSet"
 
-                        Call ObjTHEMEPROCBS.FnReturnRecStatusEnt(struniqueid, strlang, strScreen, strScrMnVal, ColnEntVar, Mode, strReversalBrId, "Y", "N")
-                        Dim StrRtnVal As New DataSet
-                        StrLclRet = objdal.FnFetchRecStat(struniqueid, strReversalBrId, strPrdID, strAcctID)
+                        Call ObjTHEMEPROCBS.FnReturnRecStatusEnt(struniqueid, strlang, strScreen, strScrMnVal, ColnEntVar, Mode, strAcctBrID, "Y", "N")
+                        Dim dsRtnVal As New DataSet
+                        StrLclRet = objdal.FnFetchRecStat(struniqueid, strAcctBrID, strPrdID, strAcctID)
 
                         ' FnFetchRecStat signals data with 1, whereas FnFetchUnRecStat below
                         ' signals it with -1.
                         If StrLclRet(0) = "1" Then
-                            StrRtnVal = objTDll.FnXMLToDS(StrLclRet(1), "")
+                            dsRtnVal = objTDll.FnXMLToDS(StrLclRet(1), "")
                             ' SendToEdit from the record status row is passed on through
                             ' evRecModifiedStatus.
-                            Call objTHEMEPROCBSGEN.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", StrRtnVal.Tables(0).Rows(0)("SendToEdit"))
+                            Call objTHEMEPROCBSGEN.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRtnVal.Tables(0).Rows(0)("SendToEdit"))
                         End If
 
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, newdsxml, strerrmsg)
@@ -917,12 +917,12 @@ Public Class OM_OTSDetail
                     dss1 = objTDll.FnXMLToDS(ds1.Tables(0).Rows(0)(0), "")
                     If ds.Tables(0).Rows.Count > 0 Then
                         ObjTHEMEPROCBS.FnReturnRecStatusEnt(struniqueid, strlang, strScreen, strScrMnVal, ColnEntVar, Mode, strBrID, "N", "N")
-                        Dim StrRtnVal As New DataSet
+                        Dim dsRtnVal As New DataSet
 
-                        StrRet = objdal.FnFetchUnRecStat(struniqueid, strReversalBrId, strPrdID, strAcctID)
+                        StrRet = objdal.FnFetchUnRecStat(struniqueid, strAcctBrID, strPrdID, strAcctID)
                         If StrRet(0) = "-1" Then
-                            StrRtnVal = objTDll.FnXMLToDS(StrRet(1), "")
-                            Call objTHEMEPROCBSGEN.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", StrRtnVal.Tables(0).Rows(0)("SendToEdit"))
+                            dsRtnVal = objTDll.FnXMLToDS(StrRet(1), "")
+                            Call objTHEMEPROCBSGEN.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsRtnVal.Tables(0).Rows(0)("SendToEdit"))
                         End If
 
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dss1, strerrmsg)

@@ -261,21 +261,21 @@ Public Class OM_ARCDecreeDetails
                                 End If
 
                             Else
-                                Dim dsdatafetch As String()
+                                Dim strdatafetch As String()
                                 ' When Fngetdata returns "1", message V017 is reported. Otherwise
                                 ' its XML carries four result sets that are renamed here by
                                 ' position, so adding or reordering result sets would give the
                                 ' tables the wrong names.
-                                dsdatafetch = objDAL.Fngetdata(strScrID, strunqid, strScrMVal, strBrID, strPrdID, strAcctID)
+                                strdatafetch = objDAL.Fngetdata(strScrID, strunqid, strScrMVal, strBrID, strPrdID, strAcctID)
                                 Dim dsArcField As New DataSet
                                 Dim dsOD As New DataSet
                                 Dim dsInstEnt As New DataSet
                                 Dim dstable As New DataTable
                                 Dim dsEFFDT, dsROI As DataSet
                                 dsOD.DataSetName = "DETAIL"
-                                If dsdatafetch(0) <> "1" Then
+                                If strdatafetch(0) <> "1" Then
 
-                                    dsArcField = objthedll.FnXMLToDS(dsdatafetch(1))
+                                    dsArcField = objthedll.FnXMLToDS(strdatafetch(1))
 
                                     dsArcField.Tables(0).TableName = "SAM_tBrMst"
                                     dsArcField.Tables(1).TableName = "SAM_tProductMst"
@@ -368,15 +368,15 @@ Public Class OM_ARCDecreeDetails
                     Else
 
 
-                        Dim dsdatafetch As String()
-                        dsdatafetch = objDAL.Fngetdata(strScrID, strunqid, strScrMVal, strBrID, strPrdID, strAcctID)
+                        Dim strdatafetch As String()
+                        strdatafetch = objDAL.Fngetdata(strScrID, strunqid, strScrMVal, strBrID, strPrdID, strAcctID)
                         Dim dsArcField As New DataSet
                         Dim dsOD As New DataSet
                         Dim dsInstEnt As New DataSet
                         dsOD.DataSetName = "DETAIL"
 
-                        If dsdatafetch(0) <> "1" Then
-                            dsArcField = objthedll.FnXMLToDS(dsdatafetch(1))
+                        If strdatafetch(0) <> "1" Then
+                            dsArcField = objthedll.FnXMLToDS(strdatafetch(1))
                             dsArcField.Tables(0).TableName = "SAM_tBrMst"
                             dsArcField.Tables(1).TableName = "SAM_tProductMst"
                             dsArcField.Tables(2).TableName = "ARC_tFileDetl"

@@ -82,7 +82,6 @@ Public Class OM_OTSDetail
     Private objBL As New BL_OTSDetail
     Private objdal As New DAL_OTSDetail
     Private objdraft As New DAL_Draft
-    Private objttdev As New StrManip
 
     ''' <summary>
     ''' These fields hold per-call state that each public call overwrites, so one instance must not
@@ -819,8 +818,6 @@ Public Class OM_OTSDetail
 
             ElseIf Mode = "M" Then      ''' Modify
 
-                Dim dsxml1 As New DataSet
-
                 objBL.ScrXmlSchema = _ScrXmlSchema
                 objBL.ScrXmlCaption = _ScrXmlCaption
 
@@ -848,15 +845,6 @@ Public Class OM_OTSDetail
                             strerrmsg = objXMLMsg.FuncAppendMessage(strerrmsg, "V038", "VALIDATION", objTDll.FNReadResource("V038", strlang, "MSG"), "")
                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
                             Return StrRet
-                        ElseIf StrRet(0) <> "0" Then
-                            ' Any other code returns the pending version from the unauthorised
-                            ' store when it has rows, in place of the stored record.
-                            dsxml1 = objttdev.FnXMLToDS(StrRet(1), "")
-                            ds = objttdev.FnXMLToDS(dsxml1.Tables(0).Rows(0)(0), "")
-                            If ds.Tables(0).Rows.Count > 0 Then
-                                StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, strerrmsg)
-                                Return StrRet
-                            End If
                         End If
 
                         dsxml = objTDll.FnXMLToDS(StrLclRet(1), "")
